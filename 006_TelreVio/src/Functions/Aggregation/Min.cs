@@ -1,0 +1,69 @@
+using System;
+using TelreVio.Expressions;
+
+namespace TelreVio.Functions.Aggregation
+{
+    /// <summary>
+    /// MIN over one field. A string argument is wrapped as a Field.
+    /// </summary>
+    public class Min : BaseFunction
+    {
+        #region Create
+        public Min(string field)
+        {
+            this._parameters = new BaseExpression[] { new Field(field) };
+        }
+
+        public Min(Field expression)
+        {
+            this._parameters = new BaseExpression[] { expression };
+        }
+        #endregion
+
+        #region Declare Value
+        protected override string DeclareValueMSSQL()
+        {
+            // Only the first parameter fills {0}. The text is the same for every dialect.
+            return String.Format(@"MIN({0})", ResolvedParams());
+        }
+
+        protected override string DeclareValueSQLite()
+        {
+            return String.Format(@"MIN({0})", ResolvedParams());
+        }
+
+        protected override string DeclareValueMSACCESS()
+        {
+            return DeclareValueMSSQL();
+        }
+
+        protected override string DeclareValuePostgreSQL()
+        {
+            return String.Format(@"MIN({0})", ResolvedParams());
+        }
+        #endregion
+
+        #region value
+        protected override string ExpressionValueMSSQL()
+        {
+            return this.DeclareValueMSSQL();
+        }
+
+        protected override string ExpressionValueSQLite()
+        {
+            return this.DeclareValueSQLite();
+        }
+
+        protected override string ExpressionValueMSACCESS()
+        {
+            return this.DeclareValueMSACCESS();
+        }
+
+        protected override string ExpressionValuePostgreSQL()
+        {
+            return this.DeclareValuePostgreSQL();
+        }
+        #endregion
+
+    }
+}

@@ -1,0 +1,36 @@
+namespace TelreVio.Statements
+{
+    /// <summary>
+    /// Base for the different Statements 
+    /// </summary>
+    public abstract class BaseStatement : TelreVio.Expressions.BaseExpression
+    {
+        /// <summary>
+        /// Builds the statement 
+        /// </summary>
+        /// <returns>The string representing the value returned by the statement</returns>
+        public string Build()
+        {
+            // Builds with whatever provider is currently set in Settings.Provider, so the same
+            // statement can yield different text depending on global state at call time.
+            return this.ExpressionValue();
+        }
+
+        /// <summary>
+        /// Builds the statement for the selected provider
+        /// </summary>
+        /// <param name="Provider">The provider used for building the statement</param>
+        /// <returns>The string representing the value returned by the statement</returns>
+        public string Build(TelreVio.Provider.BaseProvider Provider)
+        {
+            // Swaps the global provider for the duration of the build and then restores it. If
+            // ExpressionValue throws, the previous provider is not restored.
+            Provider.BaseProvider previousProvider = TelreVio.Settings.Provider;
+            TelreVio.Settings.Provider = Provider;
+            string result = ExpressionValue();
+            TelreVio.Settings.Provider = previousProvider;
+            return result;
+        }
+
+    }
+}

@@ -1,0 +1,9 @@
+namespace TelreVio.Values
+{
+    /// <summary>
+    /// Base for the different Values 
+    /// </summary>
+    public abstract class BaseValue : TelreVio.Expressions.BaseExpression
+    {
+    }
+}
