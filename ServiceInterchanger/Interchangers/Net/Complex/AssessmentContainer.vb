@@ -1,0 +1,161 @@
+Imports System.Xml.Serialization
+
+Namespace Interchangers.Net.Complex
+
+    ''' <summary>
+    ''' The kinds of data sets. Datasets.SetKind holds the name; the classes of auditSrv also use the
+    ''' other names (IndividualizationSet, PredictionEffortSet, ExternalRefrenceSet), which mean the same kinds.
+    ''' </summary>
+    Public Enum SetKinds
+        ValueSet
+        NoteSet
+        AdaptionNodeSet
+        AdaptionFlagSet
+        PredictedEffortSet
+        ExternalReferenceSet
+        PermissionSet
+    End Enum
+
+    ''' <summary>
+    ''' The zip containers on disk and the places of the files around them.
+    ''' An assessment container (AssessmentsFolder\&lt;id&gt;.zip) holds the entries
+    '''   assessment.xml   the Assessments record (XmlSerializer of auditDAO.Records.Assessment)
+    '''   template.xml     the Templates record of the template it was made from
+    '''   permissions.xml  the assessment's users (XmlSerializer of List(Of AssessmentUser))
+    '''   sets/&lt;Kind&gt;.xml one entry per set kind (SetEntry), the set's file as it was installed.
+    ''' A template container (TemplatesFolder\&lt;id&gt;.zip) holds template.xml and the set entries that
+    ''' assessments made from it start with. Working copies are assessment containers too.
+    ''' </summary>
+    Public NotInheritable Class AssessmentContainer
+
+#Region "Entry names"
+
+        Public Const ASSESSMENT_ENTRY As String = "assessment.xml"
+        Public Const TEMPLATE_ENTRY As String = "template.xml"
+        Public Const PERMISSIONS_ENTRY As String = "permissions.xml"
+        Public Const SETS_FOLDER As String = "sets/"
+
+        Public Shared Function SetEntry(peKind As SetKinds) As String
+            Return SETS_FOLDER & peKind.ToString & ".xml"
+        End Function
+
+#End Region
+#Region "Paths"
+
+        ''' <summary>AssessmentsFolder\&lt;id&gt;.zip</summary>
+        Public Shared Function AssessmentFile(poId As Guid) As String
+            Return Path.Combine(Interchanger.AssessmentsFolder, poId.ToString & ".zip")
+        End Function
+
+        ''' <summary>AssessmentsFolder\&lt;id&gt;: the working copies of the assessment</summary>
+        Public Shared Function WorkingCopyFolder(poId As Guid) As String
+            Return Path.Combine(Interchanger.AssessmentsFolder, poId.ToString)
+        End Function
+
+        ''' <summary>AssessmentsFolder\&lt;id&gt;\&lt;winuser&gt;.zip</summary>
+        Public Shared Function WorkingCopyFile(poId As Guid, psWinUser As String) As String
+            Return SafeFile(WorkingCopyFolder(poId), psWinUser & ".zip")
+        End Function
+
+        ''' <summary>AssessmentsFolder\&lt;id&gt;\history</summary>
+        Public Shared Function HistoryFolder(poId As Guid) As String
+            Return Path.Combine(WorkingCopyFolder(poId), "history")
+        End Function
+
+        ''' <summary>
+        ''' A new file of the history: HistoryFolder\&lt;yyyyMMddHHmmssfff&gt;_&lt;name&gt;.zip, name being the winuser
+        ''' of a working copy (or e.g. "container" for a replaced container). Sorting by name sorts by time.
+        ''' </summary>
+        Public Shared Function NewHistoryFile(poId As Guid, psName As String) As String
+            Return SafeFile(HistoryFolder(poId), Now.ToString("yyyyMMddHHmmssfff") & "_" & psName & ".zip")
+        End Function
+
+        ''' <summary>A new backup of a container: BackupsFolder\&lt;id&gt;_&lt;yyyyMMddHHmmssfff&gt;.zip</summary>
+        Public Shared Function NewBackupFile(poId As Guid) As String
+            Return Path.Combine(Interchanger.BackupsFolder, poId.ToString & "_" & Now.ToString("yyyyMMddHHmmssfff") & ".zip")
+        End Function
+
+        ''' <summary>TemplatesFolder\&lt;id&gt;.zip</summary>
+        Public Shared Function TemplateFile(poId As Guid) As String
+            Return Path.Combine(Interchanger.TemplatesFolder, poId.ToString & ".zip")
+        End Function
+
+        ''' <summary>DatasetsFolder\&lt;datasetid&gt;</summary>
+        Public Shared Function DatasetFile(poDatasetId As Guid) As String
+            Return Path.Combine(Interchanger.DatasetsFolder, poDatasetId.ToString)
+        End Function
+
+        ''' <summary>ArchivesFolder\&lt;assessmentid&gt;.zip</summary>
+        Public Shared Function ArchiveFile(poAssessmentId As Guid) As String
+            Return Path.Combine(Interchanger.ArchivesFolder, poAssessmentId.ToString & ".zip")
+        End Function
+
+        ''' <summary>ArchivesFolder\&lt;assessmentid&gt;: the additional files of the archive</summary>
+        Public Shared Function ArchiveFolder(poAssessmentId As Guid) As String
+            Return Path.Combine(Interchanger.ArchivesFolder, poAssessmentId.ToString)
+        End Function
+
+        ''' <summary>
+        ''' psFolder\psFilename, refused when the name is empty, holds a folder part or would land outside psFolder.
+        ''' </summary>
+        Public Shared Function SafeFile(psFolder As String, psFilename As String) As String
+            If String.IsNullOrWhiteSpace(psFilename) OrElse psFilename.IndexOfAny({"/"c, "\"c, ":"c}) >= 0 _
+                OrElse psFilename.IndexOfAny(Path.GetInvalidFileNameChars) >= 0 OrElse psFilename.Trim("."c, " "c) = "" Then
+                Throw New ArgumentException(String.Format("Ungültiger Dateiname '{0}'", psFilename))
+            End If
+            Dim lsFolder As String = Path.GetFullPath(psFolder).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+            Dim lsFile As String = Path.GetFullPath(Path.Combine(lsFolder, psFilename))
+            If Not lsFile.StartsWith(lsFolder, StringComparison.OrdinalIgnoreCase) Then
+                Throw New ArgumentException(String.Format("Ungültiger Dateiname '{0}'", psFilename))
+            End If
+            Return lsFile
+        End Function
+
+#End Region
+#Region "Entries"
+
+        ''' <summary>The bytes of an entry, Nothing when the container has no such entry.</summary>
+        Public Shared Function ReadEntry(psZipFile As String, psEntry As String) As Byte()
+            Using loZip As ICSharpCode.SharpZipLib.Zip.ZipFile = dorvitec.SharpZip.LoadFile(psZipFile)
+                If dorvitec.SharpZip.GetEntry(loZip, psEntry) Is Nothing Then Return Nothing
+                Return dorvitec.SharpZip.ExtractEntryBytes(loZip, psEntry)
+            End Using
+        End Function
+
+        ''' <summary>Writes (or replaces) an entry; the container is created when it does not exist.</summary>
+        Public Shared Sub WriteEntry(psZipFile As String, psEntry As String, pbyContent As Byte())
+            Using loZip As ICSharpCode.SharpZipLib.Zip.ZipFile = dorvitec.SharpZip.CreateAndLoad(psZipFile)
+                dorvitec.SharpZip.AddEntryBytes(loZip, psEntry, pbyContent)
+            End Using
+        End Sub
+
+        ''' <summary>The object of an XML entry, Nothing when the container has no such entry.</summary>
+        Public Shared Function ReadRecord(Of T)(psZipFile As String, psEntry As String) As T
+            Dim lbyData As Byte() = ReadEntry(psZipFile, psEntry)
+            If lbyData Is Nothing Then Return Nothing
+            Return FromXml(Of T)(lbyData)
+        End Function
+
+        Public Shared Sub WriteRecord(Of T)(psZipFile As String, psEntry As String, poRecord As T)
+            WriteEntry(psZipFile, psEntry, ToXml(poRecord))
+        End Sub
+
+        Public Shared Function ToXml(Of T)(poObject As T) As Byte()
+            Using loStream As New MemoryStream
+                Dim loSerializer As New XmlSerializer(GetType(T))
+                loSerializer.Serialize(loStream, poObject)
+                Return loStream.ToArray
+            End Using
+        End Function
+
+        Public Shared Function FromXml(Of T)(pbyData As Byte()) As T
+            Using loStream As New MemoryStream(pbyData)
+                Return DirectCast(New XmlSerializer(GetType(T)).Deserialize(loStream), T)
+            End Using
+        End Function
+
+#End Region
+
+    End Class
+
+End Namespace
