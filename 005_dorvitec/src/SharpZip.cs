@@ -144,8 +144,10 @@ namespace dorvitec
                         // The entry is checked before its folder is created, so a name that climbs
                         // out of the target never makes a directory outside it.
                         SharpZip.EnsureInsideFolder(psTargetFolder, fileName);
-                        Directory.CreateDirectory(Path.GetDirectoryName(fileName));
+                        Directory.CreateDirectory(theEntry.IsDirectory ? fileName : Path.GetDirectoryName(fileName));
                     }
+                    // A directory entry has no data; its folder was made above (none when flattened).
+                    if (theEntry.IsDirectory) continue;
                     // The check is repeated here because the flattened branch skips the one above;
                     // Path.GetFileName still keeps a rooted or empty result from being trusted
                     // blindly.
@@ -169,7 +171,7 @@ namespace dorvitec
         {
             bool lbRet = false;
 
-            ZipFile zipEntryFile = SharpZip.LoadFile(psFQZipFileName);
+            using (ZipFile zipEntryFile = SharpZip.LoadFile(psFQZipFileName))
 
             if (zipEntryFile != null)
             {
@@ -644,7 +646,7 @@ namespace dorvitec
             {
                 byte[] buffer = new byte[4096];
 
-                using (MemoryStream targetStream = new MemoryStream())
+                MemoryStream targetStream = new MemoryStream();
                 {
                     StreamUtils.Copy(sourceStream, targetStream, buffer);
                     loMemoryStream = targetStream;

@@ -156,7 +156,7 @@ namespace TelreVio.Clauses
                 caseStr += System.Environment.NewLine + "\t\t";
             }
 
-            caseStr += "AS " + Settings.Provider.FieldAliasStartQualifier() + this._alias + Settings.Provider.FieldAliasEndQualifier();
+            caseStr += "END AS " + Settings.Provider.FieldAliasStartQualifier() + this._alias + Settings.Provider.FieldAliasEndQualifier();
 
             return caseStr;
         }

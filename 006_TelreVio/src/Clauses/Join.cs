@@ -61,7 +61,7 @@ namespace TelreVio.Clauses
                     break;
 
                 case JoinType.OuterJoin:
-                    joinStr = "OUTER JOIN ";
+                    joinStr = "FULL OUTER JOIN ";
                     break;
 
                 case JoinType.LeftJoin:

@@ -126,7 +126,7 @@ namespace TelreVio.Expressions
                 // was set, for example table T and field f give T + delimiter + qualified f.
                 if (this._tablename != null)
                 {
-                    buildedExpression = this._tablename.DeclareValue() + Settings.Provider.ObjectDelimiter();
+                    buildedExpression = this._tablename.ExpressionValue() + Settings.Provider.ObjectDelimiter();
                 }
                 // Calls ToString on the stored object, so a null name from the constructor throws
                 // NullReferenceException here.

@@ -73,6 +73,7 @@ namespace TelreVio.Statements
                 }
                 else
                 {
+                    _expression = _expression.TrimEnd(' ') + " ";
                     if (Settings.BuildFormattedStatements)
                         _expression += System.Environment.NewLine;
                     // A union type other than All or Distinct writes no keyword, which leaves two

@@ -94,12 +94,11 @@ namespace TelreVio.Values
             }
             else
             {
-                // Produces the same text as the SQLite form, Datetime() with dashes.
-                _expression = "Datetime("
+                // PostgreSQL takes a typed literal with dashes, e.g. DATE '2020-01-05'.
+                _expression = "DATE "
                     + Settings.Provider.DateValueQualifier() 
                     + ((System.DateTime)_value).ToString("yyyy-MM-dd") 
-                    + Settings.Provider.DateValueQualifier() 
-                    + ")";
+                    + Settings.Provider.DateValueQualifier();
             }
             return _expression;
         }

@@ -109,12 +109,11 @@ namespace TelreVio.Values
             }
             else
             {
-                // Produces the same text as SQLite, including the Datetime() wrapper.
-                _expression = "Datetime("
+                // PostgreSQL takes a typed literal, e.g. TIMESTAMP '2020-01-05 13:04:09'.
+                _expression = "TIMESTAMP "
                     + Settings.Provider.DateValueQualifier()
                     + ((System.DateTime)_value).ToString("yyyy-MM-dd HH:mm:ss")
-                    + Settings.Provider.DateValueQualifier()
-                    + ")";
+                    + Settings.Provider.DateValueQualifier();
             }            
             return _expression;
         }

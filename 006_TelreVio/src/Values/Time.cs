@@ -138,8 +138,8 @@ namespace TelreVio.Values
             }
             else
             {
-                // PostgreSQL uses the same Time() wrapped form as SQLite.
-                val = "Time(" + Settings.Provider.DateValueQualifier() + ((DateTime)_value).ToString("HH:mm:ss") + Settings.Provider.DateValueQualifier() + ")";
+                // PostgreSQL takes a typed literal, e.g. TIME '14:05:09'.
+                val = "TIME " + Settings.Provider.DateValueQualifier() + ((DateTime)_value).ToString("HH:mm:ss") + Settings.Provider.DateValueQualifier();
             }
 
             return val;

@@ -35,7 +35,7 @@ namespace TelreVio.Functions.DateTime
 
 		protected override string DeclareValuePostgreSQL()
 		{
-			return string.Format("date_part('%d.%m.%Y', {0})", ResolvedParams());
+			return string.Format("date_trunc('day', {0})", ResolvedParams());
 		}
 		/// <summary>
 		/// The expression form reuses the declaration form for every engine.

@@ -29,7 +29,7 @@ namespace TelreVio.Functions.DateTime
 
 		protected override string DeclareValuePostgreSQL()
 		{
-			return string.Format("date_part('%d', {0})", ResolvedParams());
+			return string.Format("date_part('day', {0})", ResolvedParams());
 		}
 		/// <summary>
 		/// The expression form reuses the declaration form for every engine.

@@ -28,7 +28,7 @@ namespace TelreVio.Functions.DateTime
 		
 		protected override string DeclareValuePostgreSQL()
 		{
-			return string.Format("date_part('%h', {0})", ResolvedParams());
+			return string.Format("date_part('hour', {0})", ResolvedParams());
 		}
 		/// <summary>
 		/// The expression form reuses the declaration form for every engine.

@@ -29,7 +29,7 @@ namespace TelreVio.Functions.DateTime
 		
 		protected override string DeclareValuePostgreSQL()
 		{
-			return string.Format("date_part('%M', {0})", ResolvedParams());
+			return string.Format("date_part('minute', {0})", ResolvedParams());
 		}
 		/// <summary>
 		/// The expression form reuses the declaration form for every engine.

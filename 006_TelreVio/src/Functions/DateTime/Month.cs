@@ -29,7 +29,7 @@ namespace TelreVio.Functions.DateTime
 		
 		protected override string DeclareValuePostgreSQL()
 		{
-			return string.Format("date_part('%m', {0})", ResolvedParams());
+			return string.Format("date_part('month', {0})", ResolvedParams());
 		}
 		/// <summary>
 		/// The expression form reuses the declaration form for every engine.
