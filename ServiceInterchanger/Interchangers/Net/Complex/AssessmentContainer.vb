@@ -155,6 +155,31 @@ Namespace Interchangers.Net.Complex
         End Function
 
 #End Region
+#Region "Records and temporary files"
+
+        ''' <summary>A query for the rows whose psColumn equals poValue.</summary>
+        Public Shared Function QueryBy(psColumn As String, poValue As Object) As Query
+            Dim loQuery As New Query
+            loQuery.OrConditions.Add(New WhereCondition(psColumn, ConditionOperators.Equal, poValue))
+            Return loQuery
+        End Function
+
+        ''' <summary>The record with the key poId; an unknown key throws, naming psWhat.</summary>
+        Public Shared Function RecordById(Of T As Record)(poHandler As MSSQLDataHandler(Of T), poId As Guid, psWhat As String) As T
+            Dim loRecord As T = poHandler.SelectObjects(QueryBy("ID", poId)).FirstOrDefault
+            If loRecord Is Nothing Then Throw New ArgumentException(String.Format("{0} '{1}' wurde nicht gefunden", psWhat, poId))
+            Return loRecord
+        End Function
+
+        ''' <summary>Writes posted bytes to a new file TempFolder\&lt;guid&gt;.zip and answers its name; the caller deletes it.</summary>
+        Public Shared Function SaveTempFile(pbyData As Byte()) As String
+            If pbyData Is Nothing OrElse pbyData.Length = 0 Then Throw New ArgumentException("Es wurde keine Datei übermittelt")
+            Dim lsFile As String = Path.Combine(Interchanger.TempFolder, Guid.NewGuid.ToString("N") & ".zip")
+            File.WriteAllBytes(lsFile, pbyData)
+            Return lsFile
+        End Function
+
+#End Region
 
     End Class
 
