@@ -38,14 +38,24 @@ namespace MSSQLServer
         {
             conn = new SqliteConnection("Data Source=" + path);
             conn.Open();
-            Plain("PRAGMA busy_timeout = 25000"); // concurrent clients wait for each other's locks
+            // Concurrent clients wait up to 8 s for each other's locks: less than the Connect Timeout (10 s) that
+            // SqlClient gives a begin / commit request, so a wait that is too long ends as an error, not a broken connection.
+            Plain("PRAGMA busy_timeout = 8000");
         }
 
         public void Dispose() { conn.Dispose(); }
 
+        SqliteCommand Command(string sql)
+        {
+            var cmd = conn.CreateCommand();
+            cmd.CommandText = sql;
+            cmd.CommandTimeout = 0; // no retries of Mono.Data.Sqlite's own on top of the busy timeout
+            return cmd;
+        }
+
         void Plain(string sql)
         {
-            using (var cmd = conn.CreateCommand()) { cmd.CommandText = sql; cmd.ExecuteNonQuery(); }
+            using (var cmd = Command(sql)) cmd.ExecuteNonQuery();
         }
 
         // IMMEDIATE takes the write lock at once, so two transactions never deadlock on upgrading their locks.
@@ -79,9 +89,8 @@ namespace MSSQLServer
         public Result Run(string stmt, List<KeyValuePair<string, object>> ps)
         {
             var m = Top.Match(stmt);
-            using (var cmd = conn.CreateCommand())
+            using (var cmd = Command(m.Success ? m.Groups[1].Value + stmt.Substring(m.Length) + " LIMIT " + m.Groups[2].Value : stmt))
             {
-                cmd.CommandText = m.Success ? m.Groups[1].Value + stmt.Substring(m.Length) + " LIMIT " + m.Groups[2].Value : stmt;
                 foreach (var p in ps ?? new List<KeyValuePair<string, object>>()) cmd.Parameters.Add(new SqliteParameter(p.Key, p.Value));
                 using (var r = cmd.ExecuteReader())
                 {
