@@ -259,7 +259,7 @@ Public Class MSSQLDataHandler(Of T As Record)
                                 End If
                             Else
                                 If oColumnName.ToUpper <> "PASSWORT" Then
-                                    If oField.GetValue(oInstance) Is Nothing Then
+                                    If oField.GetValue(oInstance) Is Nothing AndAlso .Parameters.Contains("@" & oColumnName) Then
                                         .Parameters("@" & oColumnName).Value = DBNull.Value
                                     Else
                                         Dim oEncryped As Encrypted = oField.GetCustomAttribute(GetType(Encrypted))

@@ -77,7 +77,7 @@ Public Class DataHandlerTests
         Run(Of User, Long)(Function(h) h.InsertObjects({loUser}))
         Dim loHash = RawColumn("Users", "Passwort", loUser.ID)
 
-        loUser.Name = "Neu" : loUser.Roles = "None" : loUser.Active = False : loUser.Passwort = "other"
+        loUser.Name = "Neu" : loUser.Roles = Nothing : loUser.Active = False : loUser.Passwort = "other"
         Assert.Equal(1L, Run(Of User, Long)(Function(h) h.UpdateObjects({loUser})))
 
         Dim loRead = SelectWhere(Of User)("ID", loUser.ID).Single
