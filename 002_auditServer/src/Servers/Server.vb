@@ -126,8 +126,8 @@ Namespace Servers
 				With poContext.Response
 					.StatusCode = 500
 					.StatusDescription = System.Net.WebUtility.HtmlEncode(eEx.Message.Replace(vbCrLf, "<br>").Replace(vbCr, "<br>").Replace(vbLf, "<br>"))
-					.OutputStream.Dispose()
 					.KeepAlive = False
+					.OutputStream.Dispose()
 					.Close()
 				End With
 
