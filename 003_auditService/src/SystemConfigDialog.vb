@@ -266,7 +266,7 @@ Public Class SystemConfigDialog
                 .Password = Me.txtPassword.Text
 
                 .Listeners.Clear()
-                .Listeners.Add(New auditDAO.Listener With {.Prefix = "http://*:7771/auditService/"})
+                .Listeners.Add(New Listener With {.Prefix = "http://*:7771/auditService/"})
 
                 .DataFolder = Me.txtDataFolder.Text
                 .ActivateMethodTrace = False
@@ -317,7 +317,9 @@ Public Class SystemConfigDialog
     Private Sub txtMaskedTimeout_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) _
         Handles txtMaskedTimeout.TextChanged
         ' Mask "00" allows 0 to 99. Empty or partial input that is not numeric falls back to 5
-        ' seconds.
+        ' seconds. Under Mono, setting the Mask inside InitializeComponent already fires this, before any
+        ' settings are loaded.
+        If moSystemSettings Is Nothing Then Exit Sub
         If IsNumeric(Me.txtMaskedTimeout.Text) Then
             moSystemSettings.ConnectTimeout = CType(Me.txtMaskedTimeout.Text, Integer)
         Else
@@ -332,7 +334,7 @@ Public Class SystemConfigDialog
             ' The list box and Listeners are appended in the same order. Clearing the text
             ' afterwards disables the add button through TextChanged.
             Me.lbListenerPrefix.Items.Add(.Text)
-            moSystemSettings.Listeners.Add(New auditDAO.Listener With {.Prefix = Me.txtListenerPrefix.Text})
+            moSystemSettings.Listeners.Add(New Listener With {.Prefix = Me.txtListenerPrefix.Text})
             mbSettingsChanged = True
             .Text = ""
             .Focus()
