@@ -98,9 +98,7 @@ Namespace Interchangers.Files.Posts
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = Guid.Parse(QueryValue(poContext, "id", True))
-            If Not File.Exists(AssessmentContainer.AssessmentFile(loId)) Then
-                Throw New FileNotFoundException(String.Format("Zur Prüfung '{0}' gibt es keinen Container", loId))
-            End If
+            AssessmentContainer.ExistingContainer(loId)
             Dim lsFile As String = AssessmentContainer.NewHistoryFile(loId, WinUser(poContext))
             Directory.CreateDirectory(Path.GetDirectoryName(lsFile))
             File.WriteAllBytes(lsFile, ReadBytes(poContext))
@@ -124,9 +122,7 @@ Namespace Interchangers.Files.Posts
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = Guid.Parse(QueryValue(poContext, "id", True))
-            If Not File.Exists(AssessmentContainer.ArchiveFile(loId)) Then
-                Throw New FileNotFoundException(String.Format("Zur Prüfung '{0}' gibt es kein Archiv", loId))
-            End If
+            AssessmentContainer.ExistingArchive(loId)
             Dim lsFile As String = AssessmentContainer.SafeFile(AssessmentContainer.ArchiveFolder(loId), QueryValue(poContext, "filename", True))
             Dim lbyData As Byte() = ReadBytes(poContext)
             Directory.CreateDirectory(Path.GetDirectoryName(lsFile))

@@ -26,9 +26,7 @@ Namespace Interchangers.Net.Complex
                         If loAssessment.Status = Assessment.STATUS_ARCHIVED Then
                             Throw New InvalidOperationException(String.Format("Die Prüfung '{0}' ist bereits archiviert", loAssessment.Name))
                         End If
-                        If Not File.Exists(lsContainer) Then
-                            Throw New FileNotFoundException(String.Format("Zur Prüfung '{0}' gibt es keinen Container", loAssessment.Name))
-                        End If
+                        AssessmentContainer.ExistingFile(lsContainer, "Zur Prüfung '{0}' gibt es keinen Container", loAssessment.Name)
                         File.Copy(lsContainer, lsArchive, True)
                         lbCopied = True
                         loAssessment.Status = Assessment.STATUS_ARCHIVED
@@ -95,8 +93,8 @@ Namespace Interchangers.Net.Complex
                 For Each lsFile As String In Directory.GetFiles(AssessmentContainer.ArchiveFolder(loId))
                     loNames.Add(Path.GetFileName(lsFile))
                 Next
-            ElseIf Not File.Exists(AssessmentContainer.ArchiveFile(loId)) Then
-                Throw New FileNotFoundException(String.Format("Zur Prüfung '{0}' gibt es kein Archiv", loId))
+            Else
+                AssessmentContainer.ExistingArchive(loId)
             End If
             loNames.Sort(StringComparer.OrdinalIgnoreCase)
             Return loNames

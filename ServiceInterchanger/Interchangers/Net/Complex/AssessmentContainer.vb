@@ -75,6 +75,11 @@ Namespace Interchangers.Net.Complex
             Return Path.Combine(Interchanger.BackupsFolder, poId.ToString & "_" & Now.ToString("yyyyMMddHHmmssfff") & ".zip")
         End Function
 
+        ''' <summary>The container of the assessment; a missing one throws.</summary>
+        Public Shared Function ExistingContainer(poId As Guid) As String
+            Return ExistingFile(AssessmentFile(poId), "Zur Prüfung '{0}' gibt es keinen Container", poId)
+        End Function
+
         ''' <summary>TemplatesFolder\&lt;id&gt;.zip</summary>
         Public Shared Function TemplateFile(poId As Guid) As String
             Return Path.Combine(Interchanger.TemplatesFolder, poId.ToString & ".zip")
@@ -88,6 +93,17 @@ Namespace Interchangers.Net.Complex
         ''' <summary>ArchivesFolder\&lt;assessmentid&gt;.zip</summary>
         Public Shared Function ArchiveFile(poAssessmentId As Guid) As String
             Return Path.Combine(Interchanger.ArchivesFolder, poAssessmentId.ToString & ".zip")
+        End Function
+
+        ''' <summary>The archive container of the assessment; a missing one throws.</summary>
+        Public Shared Function ExistingArchive(poAssessmentId As Guid) As String
+            Return ExistingFile(ArchiveFile(poAssessmentId), "Zur Prüfung '{0}' gibt es kein Archiv", poAssessmentId)
+        End Function
+
+        ''' <summary>psFile; a missing one throws a FileNotFoundException with the message psFormat filled with paArgs.</summary>
+        Public Shared Function ExistingFile(psFile As String, psFormat As String, ParamArray paArgs As Object()) As String
+            If Not File.Exists(psFile) Then Throw New FileNotFoundException(String.Format(psFormat, paArgs))
+            Return psFile
         End Function
 
         ''' <summary>ArchivesFolder\&lt;assessmentid&gt;: the additional files of the archive</summary>
@@ -168,6 +184,19 @@ Namespace Interchangers.Net.Complex
         Public Shared Function RecordById(Of T As Record)(poHandler As MSSQLDataHandler(Of T), poId As Guid, psWhat As String) As T
             Dim loRecord As T = poHandler.SelectObjects(QueryBy("ID", poId)).FirstOrDefault
             If loRecord Is Nothing Then Throw New ArgumentException(String.Format("{0} '{1}' wurde nicht gefunden", psWhat, poId))
+            Return loRecord
+        End Function
+
+        ''' <summary>Deletes poRecord and answers it.</summary>
+        Public Shared Function DeleteRecord(Of T As Record)(poHandler As MSSQLDataHandler(Of T), poRecord As T) As T
+            poHandler.DeleteObjects(New List(Of T) From {poRecord})
+            Return poRecord
+        End Function
+
+        ''' <summary>The record inside the container psZipFile at psEntry; a missing entry throws, naming psWhat.</summary>
+        Public Shared Function RequiredRecord(Of T As Class)(psZipFile As String, psEntry As String, psWhat As String) As T
+            Dim loRecord As T = ReadRecord(Of T)(psZipFile, psEntry)
+            If loRecord Is Nothing Then Throw New ArgumentException(String.Format("{0} enthält keinen Eintrag '{1}'", psWhat, psEntry))
             Return loRecord
         End Function
 

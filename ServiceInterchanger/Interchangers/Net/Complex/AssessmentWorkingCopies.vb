@@ -14,7 +14,7 @@ Namespace Interchangers.Net.Complex
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
-            Dim lsContainer As String = ExistingContainer(loId)
+            Dim lsContainer As String = AssessmentContainer.ExistingContainer(loId)
             CopyToWorkingCopy(lsContainer, loId, WinUser(poContext))
             moLogger.Trace("Process.EXIT")
             Return File.ReadAllBytes(lsContainer)
@@ -33,7 +33,7 @@ Namespace Interchangers.Net.Complex
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
-            ExistingContainer(loId)
+            AssessmentContainer.ExistingContainer(loId)
             Dim lsTemp As String = AssessmentContainer.SaveTempFile(ReadBytes(poContext))
             Try
                 CheckContainer(lsTemp, loId)
@@ -76,7 +76,7 @@ Namespace Interchangers.Net.Complex
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
-            Dim lsContainer As String = ExistingContainer(loId)
+            Dim lsContainer As String = AssessmentContainer.ExistingContainer(loId)
             Dim loUsers As List(Of User) = UseData(Of AssessmentUser, List(Of User))(Function(poHandler) MembersOf(poHandler, UsersOf(poHandler, loId)))
             Dim loCreated As New List(Of String)
             For Each loUser As User In loUsers
@@ -104,9 +104,7 @@ Namespace Interchangers.Net.Complex
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
             Dim lsHistory As String = AssessmentContainer.SafeFile(AssessmentContainer.HistoryFolder(loId), QueryValue(poContext, "filename", True))
-            If Not File.Exists(lsHistory) Then
-                Throw New FileNotFoundException(String.Format("Die Datei '{0}' ist nicht in der Historie der Prüfung '{1}'", Path.GetFileName(lsHistory), loId))
-            End If
+            AssessmentContainer.ExistingFile(lsHistory, "Die Datei '{0}' ist nicht in der Historie der Prüfung '{1}'", Path.GetFileName(lsHistory), loId)
             CopyToWorkingCopy(lsHistory, loId, WinUser(poContext))
             moLogger.Info("Process: Arbeitskopie aus '{0}' wiederhergestellt", Path.GetFileName(lsHistory))
             moLogger.Trace("Process.EXIT")
@@ -129,7 +127,7 @@ Namespace Interchangers.Net.Complex
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
-            Dim lsContainer As String = ExistingContainer(loId)
+            Dim lsContainer As String = AssessmentContainer.ExistingContainer(loId)
             Dim lsWorkingCopy As String = ExistingWorkingCopy(loId, WinUser(poContext))
             Dim lsHistory As String = AssessmentContainer.NewHistoryFile(loId, "container")
             Directory.CreateDirectory(AssessmentContainer.HistoryFolder(loId))
@@ -154,7 +152,7 @@ Namespace Interchangers.Net.Complex
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
-            Dim lsContainer As String = ExistingContainer(loId)
+            Dim lsContainer As String = AssessmentContainer.ExistingContainer(loId)
             Dim lsTemp As String = AssessmentContainer.SaveTempFile(ReadBytes(poContext))
             Try
                 CheckContainer(lsTemp, loId)

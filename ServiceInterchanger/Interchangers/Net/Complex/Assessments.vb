@@ -25,22 +25,9 @@ Namespace Interchangers.Net.Complex
             Return Guid.Parse(QueryValue(poContext, "id", True))
         End Function
 
-        ''' <summary>The container of the assessment; a missing one throws.</summary>
-        Protected Shared Function ExistingContainer(poId As Guid) As String
-            Dim lsFile As String = AssessmentContainer.AssessmentFile(poId)
-            If Not File.Exists(lsFile) Then
-                Throw New FileNotFoundException(String.Format("Zur Prüfung '{0}' gibt es keinen Container", poId))
-            End If
-            Return lsFile
-        End Function
-
         ''' <summary>The working copy of psWinUser; a missing one throws.</summary>
         Protected Shared Function ExistingWorkingCopy(poId As Guid, psWinUser As String) As String
-            Dim lsFile As String = AssessmentContainer.WorkingCopyFile(poId, psWinUser)
-            If Not File.Exists(lsFile) Then
-                Throw New FileNotFoundException(String.Format("'{0}' hat zur Prüfung '{1}' keine Arbeitskopie", psWinUser, poId))
-            End If
-            Return lsFile
+            Return AssessmentContainer.ExistingFile(AssessmentContainer.WorkingCopyFile(poId, psWinUser), "'{0}' hat zur Prüfung '{1}' keine Arbeitskopie", psWinUser, poId)
         End Function
 
         ''' <summary>Copies psSource to the working copy of psWinUser (replacing it) and answers the working copy's name.</summary>
@@ -119,29 +106,37 @@ Namespace Interchangers.Net.Complex
         End Function
 
         ''' <summary>
-        ''' Stores a new assessment whose container psContainer already holds the template's entries: the record and
-        ''' its users get their keys, the statistics of the container, the container their entries; one transaction.
+        ''' Stores a new assessment whose container starts as a copy of psSource (which holds the template's entries): the
+        ''' record and its users get their keys, the statistics of the container, the container their entries; one
+        ''' transaction. When that fails the container is deleted again.
         ''' </summary>
-        Protected Shared Function SaveNewAssessment(poAssessment As Assessment, poUsers As List(Of AssessmentUser), psContainer As String) As Assessment
-            Dim liCounts As Integer() = CountValues(psContainer)
-            poAssessment.Status = Assessment.STATUS_OPEN
-            poAssessment.CreatedAt = Now
-            poAssessment.StatisticTotal = liCounts(0)
-            poAssessment.StatisticDone = liCounts(1)
-            For Each loUser As AssessmentUser In poUsers
-                loUser.ID = Guid.NewGuid
-                loUser.AssessmentID = poAssessment.ID
-                loUser.StatisticTotal = liCounts(0)
-                loUser.StatisticDone = liCounts(1)
-            Next
-            AssessmentContainer.WriteRecord(psContainer, AssessmentContainer.ASSESSMENT_ENTRY, poAssessment)
-            AssessmentContainer.WriteRecord(psContainer, AssessmentContainer.PERMISSIONS_ENTRY, poUsers)
-            UseData(Of Assessment, Long)(
-                Function(poHandler)
-                    poHandler.InsertObjects(New List(Of Assessment) From {poAssessment})
-                    If poUsers.Count > 0 Then JoinData(Of AssessmentUser)(poHandler).InsertObjects(poUsers)
-                    Return 1
-                End Function)
+        Protected Shared Function SaveNewAssessment(poAssessment As Assessment, poUsers As List(Of AssessmentUser), psSource As String) As Assessment
+            Dim lsContainer As String = AssessmentContainer.AssessmentFile(poAssessment.ID)
+            File.Copy(psSource, lsContainer)
+            Try
+                Dim liCounts As Integer() = CountValues(lsContainer)
+                poAssessment.Status = Assessment.STATUS_OPEN
+                poAssessment.CreatedAt = Now
+                poAssessment.StatisticTotal = liCounts(0)
+                poAssessment.StatisticDone = liCounts(1)
+                For Each loUser As AssessmentUser In poUsers
+                    loUser.ID = Guid.NewGuid
+                    loUser.AssessmentID = poAssessment.ID
+                    loUser.StatisticTotal = liCounts(0)
+                    loUser.StatisticDone = liCounts(1)
+                Next
+                AssessmentContainer.WriteRecord(lsContainer, AssessmentContainer.ASSESSMENT_ENTRY, poAssessment)
+                AssessmentContainer.WriteRecord(lsContainer, AssessmentContainer.PERMISSIONS_ENTRY, poUsers)
+                UseData(Of Assessment, Long)(
+                    Function(poHandler)
+                        poHandler.InsertObjects(New List(Of Assessment) From {poAssessment})
+                        If poUsers.Count > 0 Then JoinData(Of AssessmentUser)(poHandler).InsertObjects(poUsers)
+                        Return 1
+                    End Function)
+            Catch
+                File.Delete(lsContainer)
+                Throw
+            End Try
             Return poAssessment
         End Function
 
@@ -171,22 +166,12 @@ Namespace Interchangers.Net.Complex
             Dim loDefinition As AssessmentDefinition = ReadXml(Of AssessmentDefinition)(poContext)
             Dim loAssessment As Assessment = loDefinition.Assessment
             If loAssessment Is Nothing Then Throw New ArgumentException("Es wurde keine Prüfung übermittelt")
-            Dim lsTemplate As String = AssessmentContainer.TemplateFile(loAssessment.TemplateID)
-            If Not File.Exists(lsTemplate) Then
-                Throw New FileNotFoundException(String.Format("Die Vorlage '{0}' ist nicht installiert", loAssessment.TemplateID))
-            End If
+            Dim lsTemplate As String = AssessmentContainer.ExistingFile(AssessmentContainer.TemplateFile(loAssessment.TemplateID), "Die Vorlage '{0}' ist nicht installiert", loAssessment.TemplateID)
             If loAssessment.ID = Guid.Empty Then loAssessment.ID = Guid.NewGuid
-            Dim lsContainer As String = AssessmentContainer.AssessmentFile(loAssessment.ID)
-            If File.Exists(lsContainer) Then
+            If File.Exists(AssessmentContainer.AssessmentFile(loAssessment.ID)) Then
                 Throw New InvalidOperationException(String.Format("Die Prüfung '{0}' gibt es bereits", loAssessment.ID))
             End If
-            File.Copy(lsTemplate, lsContainer)
-            Try
-                SaveNewAssessment(loAssessment, loDefinition.Users, lsContainer)
-            Catch
-                File.Delete(lsContainer)
-                Throw
-            End Try
+            SaveNewAssessment(loAssessment, loDefinition.Users, lsTemplate)
             moLogger.Info("Process: Prüfung '{0}' ({1}) angelegt", loAssessment.Name, loAssessment.ID)
             moLogger.Trace("Process.EXIT")
             Return loAssessment
@@ -208,7 +193,7 @@ Namespace Interchangers.Net.Complex
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
-            Dim lsSource As String = ExistingContainer(loId)
+            Dim lsSource As String = AssessmentContainer.ExistingContainer(loId)
             Dim loUsers As List(Of AssessmentUser) = Nothing
             Dim loAssessment As Assessment = UseData(Of Assessment, Assessment)(
                 Function(poHandler)
@@ -218,14 +203,7 @@ Namespace Interchangers.Net.Complex
             loAssessment.ID = Guid.NewGuid
             Dim lsName As String = QueryValue(poContext, "name")
             If Not String.IsNullOrEmpty(lsName) Then loAssessment.Name = lsName
-            Dim lsContainer As String = AssessmentContainer.AssessmentFile(loAssessment.ID)
-            File.Copy(lsSource, lsContainer)
-            Try
-                SaveNewAssessment(loAssessment, loUsers, lsContainer)
-            Catch
-                File.Delete(lsContainer)
-                Throw
-            End Try
+            SaveNewAssessment(loAssessment, loUsers, lsSource)
             moLogger.Info("Process: Prüfung '{0}' als '{1}' ({2}) kopiert", loId, loAssessment.Name, loAssessment.ID)
             moLogger.Trace("Process.EXIT")
             Return loAssessment
@@ -248,11 +226,7 @@ Namespace Interchangers.Net.Complex
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
             Dim loAssessment As Assessment = UseData(Of Assessment, Assessment)(
-                Function(poHandler)
-                    Dim loRecord As Assessment = AssessmentContainer.RecordById(poHandler, loId, "Die Prüfung")
-                    poHandler.DeleteObjects(New List(Of Assessment) From {loRecord})
-                    Return loRecord
-                End Function)
+                Function(poHandler) AssessmentContainer.DeleteRecord(poHandler, AssessmentContainer.RecordById(poHandler, loId, "Die Prüfung")))
             File.Delete(AssessmentContainer.AssessmentFile(loId))
             If Directory.Exists(AssessmentContainer.WorkingCopyFolder(loId)) Then
                 Directory.Delete(AssessmentContainer.WorkingCopyFolder(loId), True)
@@ -304,7 +278,7 @@ Namespace Interchangers.Net.Complex
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
-            Dim liCounts As Integer() = CountValues(ExistingContainer(loId))
+            Dim liCounts As Integer() = CountValues(AssessmentContainer.ExistingContainer(loId))
             Process = UseData(Of Assessment, Assessment)(
                 Function(poHandler)
                     Dim loAssessment As Assessment = AssessmentContainer.RecordById(poHandler, loId, "Die Prüfung")
@@ -332,7 +306,7 @@ Namespace Interchangers.Net.Complex
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
-            Dim lsContainer As String = ExistingContainer(loId)
+            Dim lsContainer As String = AssessmentContainer.ExistingContainer(loId)
             Process = UseData(Of AssessmentUser, List(Of AssessmentUser))(
                 Function(poHandler)
                     Dim loLinks As List(Of AssessmentUser) = UsersOf(poHandler, loId)
@@ -366,7 +340,7 @@ Namespace Interchangers.Net.Complex
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = AssessmentId(poContext)
-            Dim lsContainer As String = ExistingContainer(loId)
+            Dim lsContainer As String = AssessmentContainer.ExistingContainer(loId)
             Dim loUsers As List(Of AssessmentUser) = UseData(Of AssessmentUser, List(Of AssessmentUser))(Function(poHandler) UsersOf(poHandler, loId))
             AssessmentContainer.WriteRecord(lsContainer, AssessmentContainer.PERMISSIONS_ENTRY, loUsers)
             moLogger.Trace("Process.EXIT")

@@ -76,10 +76,7 @@ Namespace Interchangers.Net.Complex
 
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             Dim loId As Guid = Guid.Parse(QueryValue(poContext, "id", True))
-            Dim lsContainer As String = AssessmentContainer.AssessmentFile(loId)
-            If Not File.Exists(lsContainer) Then
-                Throw New FileNotFoundException(String.Format("Zur Prüfung '{0}' gibt es keinen Container", loId))
-            End If
+            Dim lsContainer As String = AssessmentContainer.ExistingContainer(loId)
             Dim lbyData As Byte() = AssessmentContainer.ReadEntry(lsContainer, AssessmentContainer.SetEntry(Kind))
             If lbyData Is Nothing Then
                 Throw New ArgumentException(String.Format("Die Prüfung '{0}' enthält kein {1}", loId, Kind))
@@ -130,11 +127,7 @@ Namespace Interchangers.Net.Complex
 
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             Dim loDataset As Dataset = UseData(Of Dataset, Dataset)(
-                Function(poHandler)
-                    Dim loRecord As Dataset = KindRecord(poHandler, poContext)
-                    poHandler.DeleteObjects(New List(Of Dataset) From {loRecord})
-                    Return loRecord
-                End Function)
+                Function(poHandler) AssessmentContainer.DeleteRecord(poHandler, KindRecord(poHandler, poContext)))
             File.Delete(AssessmentContainer.DatasetFile(loDataset.ID))
             moLogger.Info("Process: {0} '{1}' ({2}) entfernt", Kind, loDataset.Name, loDataset.ID)
             Return loDataset

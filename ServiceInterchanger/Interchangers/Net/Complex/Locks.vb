@@ -37,24 +37,12 @@ Namespace Interchangers.Net.Complex
         ''' <summary>The job on the locks that have not expired; called under the lock of poLocks.</summary>
         Protected MustOverride Function Work(poLocks As Dictionary(Of String, LockInfo), poNames As List(Of String), psWinUser As String) As Object
 
-        ''' <summary>The locks that other users hold on the named objects.</summary>
-        Protected Shared Function OthersLocks(poLocks As Dictionary(Of String, LockInfo), poNames As List(Of String), psWinUser As String) As List(Of LockInfo)
+        ''' <summary>The locks on the named objects: the caller's own (pbOwn) or those that other users hold.</summary>
+        Protected Shared Function LocksOf(poLocks As Dictionary(Of String, LockInfo), poNames As List(Of String), psWinUser As String, pbOwn As Boolean) As List(Of LockInfo)
             Dim loFound As New List(Of LockInfo)
             Dim loLock As LockInfo = Nothing
             For Each lsName As String In poNames
-                If poLocks.TryGetValue(lsName, loLock) AndAlso Not String.Equals(loLock.WinUser, psWinUser, StringComparison.OrdinalIgnoreCase) Then
-                    loFound.Add(loLock)
-                End If
-            Next
-            Return loFound
-        End Function
-
-        ''' <summary>The caller's own locks on the named objects.</summary>
-        Protected Shared Function OwnLocks(poLocks As Dictionary(Of String, LockInfo), poNames As List(Of String), psWinUser As String) As List(Of LockInfo)
-            Dim loFound As New List(Of LockInfo)
-            Dim loLock As LockInfo = Nothing
-            For Each lsName As String In poNames
-                If poLocks.TryGetValue(lsName, loLock) AndAlso String.Equals(loLock.WinUser, psWinUser, StringComparison.OrdinalIgnoreCase) Then
+                If poLocks.TryGetValue(lsName, loLock) AndAlso String.Equals(loLock.WinUser, psWinUser, StringComparison.OrdinalIgnoreCase) = pbOwn Then
                     loFound.Add(loLock)
                 End If
             Next
@@ -68,7 +56,7 @@ Namespace Interchangers.Net.Complex
         Inherits LockInterchanger
 
         Protected Overrides Function Work(poLocks As Dictionary(Of String, LockInfo), poNames As List(Of String), psWinUser As String) As Object
-            Dim loHeld As List(Of LockInfo) = OthersLocks(poLocks, poNames, psWinUser)
+            Dim loHeld As List(Of LockInfo) = LocksOf(poLocks, poNames, psWinUser, False)
             If loHeld.Count > 0 Then
                 moLogger.Debug("Work: '{0}' ist von '{1}' gesperrt", loHeld(0).ObjectName, loHeld(0).WinUser)
                 Return False
@@ -86,7 +74,7 @@ Namespace Interchangers.Net.Complex
         Inherits LockInterchanger
 
         Protected Overrides Function Work(poLocks As Dictionary(Of String, LockInfo), poNames As List(Of String), psWinUser As String) As Object
-            Dim loOwn As List(Of LockInfo) = OwnLocks(poLocks, poNames, psWinUser)
+            Dim loOwn As List(Of LockInfo) = LocksOf(poLocks, poNames, psWinUser, True)
             For Each loLock As LockInfo In loOwn
                 poLocks.Remove(loLock.ObjectName)
             Next
@@ -100,7 +88,7 @@ Namespace Interchangers.Net.Complex
         Inherits LockInterchanger
 
         Protected Overrides Function Work(poLocks As Dictionary(Of String, LockInfo), poNames As List(Of String), psWinUser As String) As Object
-            Dim loOwn As List(Of LockInfo) = OwnLocks(poLocks, poNames, psWinUser)
+            Dim loOwn As List(Of LockInfo) = LocksOf(poLocks, poNames, psWinUser, True)
             For Each loLock As LockInfo In loOwn
                 loLock.ExpiresAt = Now.AddSeconds(LockLifetimeSeconds)
             Next
@@ -114,7 +102,7 @@ Namespace Interchangers.Net.Complex
         Inherits LockInterchanger
 
         Protected Overrides Function Work(poLocks As Dictionary(Of String, LockInfo), poNames As List(Of String), psWinUser As String) As Object
-            Return OthersLocks(poLocks, poNames, psWinUser)
+            Return LocksOf(poLocks, poNames, psWinUser, False)
         End Function
 
     End Class

@@ -19,10 +19,7 @@ Namespace Interchangers.Net.Complex
             moLogger.Trace("Process.ENTER")
             Dim lsTemp As String = AssessmentContainer.SaveTempFile(ReadBytes(poContext))
             Try
-                Dim loTemplate As Template = AssessmentContainer.ReadRecord(Of Template)(lsTemp, AssessmentContainer.TEMPLATE_ENTRY)
-                If loTemplate Is Nothing Then
-                    Throw New ArgumentException(String.Format("Der Vorlagencontainer enthält keinen Eintrag '{0}'", AssessmentContainer.TEMPLATE_ENTRY))
-                End If
+                Dim loTemplate As Template = AssessmentContainer.RequiredRecord(Of Template)(lsTemp, AssessmentContainer.TEMPLATE_ENTRY, "Der Vorlagencontainer")
                 If loTemplate.ID = Guid.Empty Then loTemplate.ID = Guid.NewGuid
                 loTemplate.InstalledAt = Now
                 AssessmentContainer.WriteRecord(lsTemp, AssessmentContainer.TEMPLATE_ENTRY, loTemplate)
@@ -59,11 +56,7 @@ Namespace Interchangers.Net.Complex
             moLogger.Trace("Process.ENTER")
             Dim loId As Guid = Guid.Parse(QueryValue(poContext, "id", True))
             Dim loTemplate As Template = UseData(Of Template, Template)(
-                Function(poHandler)
-                    Dim loRecord As Template = AssessmentContainer.RecordById(poHandler, loId, "Die Vorlage")
-                    poHandler.DeleteObjects(New List(Of Template) From {loRecord})
-                    Return loRecord
-                End Function)
+                Function(poHandler) AssessmentContainer.DeleteRecord(poHandler, AssessmentContainer.RecordById(poHandler, loId, "Die Vorlage")))
             File.Delete(AssessmentContainer.TemplateFile(loId))
             moLogger.Trace("Process.EXIT")
             Return loTemplate
@@ -97,11 +90,7 @@ Namespace Interchangers.Net.Complex
         Protected Overrides Function Process(poContext As HttpListenerContext) As Object
             Dim lsTemp As String = AssessmentContainer.SaveTempFile(ReadBytes(poContext))
             Try
-                Dim loTemplate As Template = AssessmentContainer.ReadRecord(Of Template)(lsTemp, AssessmentContainer.TEMPLATE_ENTRY)
-                If loTemplate Is Nothing Then
-                    Throw New ArgumentException(String.Format("Der Prüfungscontainer enthält keinen Eintrag '{0}'", AssessmentContainer.TEMPLATE_ENTRY))
-                End If
-                Return loTemplate
+                Return AssessmentContainer.RequiredRecord(Of Template)(lsTemp, AssessmentContainer.TEMPLATE_ENTRY, "Der Prüfungscontainer")
             Finally
                 File.Delete(lsTemp)
             End Try

@@ -5,17 +5,13 @@ Namespace Interchangers.Net.Complex
         Inherits Interchanger
 
         Protected Shared Function CallerId(poHandler As Object, psWinUser As String) As Guid
-            Dim loQuery As New Query
-            loQuery.OrConditions.Add(New WhereCondition("WinLogin", ConditionOperators.Equal, psWinUser))
-            Dim loUser As User = JoinData(Of User)(poHandler).SelectObjects(loQuery).FirstOrDefault
+            Dim loUser As User = JoinData(Of User)(poHandler).SelectObjects(AssessmentContainer.QueryBy("WinLogin", psWinUser)).FirstOrDefault
             If loUser Is Nothing Then Throw New ArgumentException(String.Format("Der Benutzer '{0}' ist unbekannt", psWinUser))
             Return loUser.ID
         End Function
 
         Protected Shared Function CallerEntries(poHandler As MSSQLDataHandler(Of TimeEntry), poUserId As Guid) As List(Of TimeEntry)
-            Dim loQuery As New Query
-            loQuery.OrConditions.Add(New WhereCondition("UserID", ConditionOperators.Equal, poUserId))
-            Return poHandler.SelectObjects(loQuery).ToList
+            Return poHandler.SelectObjects(AssessmentContainer.QueryBy("UserID", poUserId)).ToList
         End Function
 
     End Class
