@@ -215,6 +215,8 @@ Public NotInheritable Class clsSharedFunctions
     ''' </summary>
     Public Shared Sub ProcessDBVersionInfo(ByRef piVersion As Integer)
         moLogger.Trace("ProcessDBVersionInfo.ENTER")
+        ' A ByRef parameter cannot be set inside the unit of work: it gets the version when the step ends, thrown or not.
+        Dim liVersion As Integer = piVersion
         Try
             If Not DatabaseHasTables() Then
                 Using loConnection As New SqlConnection(msConnectionstring)
@@ -225,31 +227,27 @@ Public NotInheritable Class clsSharedFunctions
                 End Using
                 moLogger.Info("ProcessDBVersionInfo: Tabellen angelegt")
             End If
-            Dim loHandler As New MSSQLDataHandler(Of SystemInfo)(msConnectionstring)
-            loHandler.BeginTransaction()
-            Try
+            DataTransaction.Run(Of SystemInfo)(msConnectionstring, Sub(loHandler)
                 Dim loInfo As SystemInfo = loHandler.SelectObjects(KindQuery(SYSTEMINFO_DATABASE)).FirstOrDefault
                 If loInfo Is Nothing Then
                     loInfo = New SystemInfo With {.ID = Guid.NewGuid, .Kind = SYSTEMINFO_DATABASE, .Version = DATABASE_VERSION.ToString, .ChangedAt = Now}
                     loHandler.InsertObjects({loInfo})
                 End If
-                piVersion = CInt(loInfo.Version)
-                If piVersion > DATABASE_VERSION Then
-                    Throw New Exception(String.Format("Die Datenbankversion {0} ist neuer als die Version {1} des Dienstes.", piVersion, DATABASE_VERSION))
-                ElseIf piVersion < DATABASE_VERSION Then
-                    moLogger.Info("ProcessDBVersionInfo: Datenbankversion {0} -> {1}", piVersion, DATABASE_VERSION)
+                liVersion = CInt(loInfo.Version)
+                If liVersion > DATABASE_VERSION Then
+                    Throw New Exception(String.Format("Die Datenbankversion {0} ist neuer als die Version {1} des Dienstes.", liVersion, DATABASE_VERSION))
+                ElseIf liVersion < DATABASE_VERSION Then
+                    moLogger.Info("ProcessDBVersionInfo: Datenbankversion {0} -> {1}", liVersion, DATABASE_VERSION)
                     loInfo.Version = DATABASE_VERSION.ToString
                     loInfo.ChangedAt = Now
                     loHandler.UpdateObjects({loInfo})
-                    piVersion = DATABASE_VERSION
+                    liVersion = DATABASE_VERSION
                 End If
-                loHandler.CommitTransaction()
-            Catch
-                loHandler.RollbackTransaction()
-                Throw
-            End Try
+            End Sub)
         Catch ex As Exception
             Throw New Exception("[DB] " & ex.Message, ex)
+        Finally
+            piVersion = liVersion
         End Try
         moLogger.Trace("ProcessDBVersionInfo.EXIT")
     End Sub
@@ -270,9 +268,7 @@ Public NotInheritable Class clsSharedFunctions
     Public Shared Sub SetServiceVersion()
         moLogger.Trace("SetServiceVersion.ENTER")
         Dim lsVersion As String = GetType(clsSharedFunctions).Assembly.GetName.Version.ToString
-        Dim loHandler As New MSSQLDataHandler(Of SystemInfo)(msConnectionstring)
-        loHandler.BeginTransaction()
-        Try
+        DataTransaction.Run(Of SystemInfo)(msConnectionstring, Sub(loHandler)
             Dim loInfo As SystemInfo = loHandler.SelectObjects(KindQuery(SYSTEMINFO_SERVICE)).FirstOrDefault
             If loInfo Is Nothing Then
                 loHandler.InsertObjects({New SystemInfo With {.ID = Guid.NewGuid, .Kind = SYSTEMINFO_SERVICE, .Version = lsVersion, .ChangedAt = Now}})
@@ -281,11 +277,7 @@ Public NotInheritable Class clsSharedFunctions
                 loInfo.ChangedAt = Now
                 loHandler.UpdateObjects({loInfo})
             End If
-            loHandler.CommitTransaction()
-        Catch
-            loHandler.RollbackTransaction()
-            Throw
-        End Try
+        End Sub)
         moLogger.Trace("SetServiceVersion.EXIT")
     End Sub
 
@@ -302,9 +294,7 @@ Public NotInheritable Class clsSharedFunctions
             If lsParts(0).Trim <> "" Then loLicensed(lsParts(0).Trim) = If(lsParts.Length > 1, lsEntry.Substring(lsEntry.IndexOf("|"c) + 1), "")
         Next
 
-        Dim loHandler As New MSSQLDataHandler(Of User)(msConnectionstring)
-        loHandler.BeginTransaction()
-        Try
+        DataTransaction.Run(Of User)(msConnectionstring, Sub(loHandler)
             Dim loUsers As List(Of User) = loHandler.SelectObjects(New Query).ToList
             For Each loUser As User In loUsers
                 Dim lsLogin As String = If(loUser.WinLogin, "")
@@ -325,11 +315,7 @@ Public NotInheritable Class clsSharedFunctions
                 loHandler.InsertObjects({New User With {.ID = Guid.NewGuid, .WinLogin = loNew.Key, .Name = loNew.Key, .Roles = loNew.Value, .Active = True}})
                 moLogger.Info("ProcessCustomerUsers: '{0}' angelegt", loNew.Key)
             Next
-            loHandler.CommitTransaction()
-        Catch
-            loHandler.RollbackTransaction()
-            Throw
-        End Try
+        End Sub)
         moLogger.Trace("ProcessCustomerUsers.EXIT")
     End Sub
 
@@ -339,9 +325,7 @@ Public NotInheritable Class clsSharedFunctions
     Public Shared Sub ProcessVendorTemplates()
         moLogger.Trace("ProcessVendorTemplates.ENTER")
         Dim loNames As List(Of String) = LicensedVendorTemplates()
-        Dim loHandler As New MSSQLDataHandler(Of Vendortemplate)(msConnectionstring)
-        loHandler.BeginTransaction()
-        Try
+        DataTransaction.Run(Of Vendortemplate)(msConnectionstring, Sub(loHandler)
             Dim loTemplates As List(Of Vendortemplate) = loHandler.SelectObjects(New Query).ToList
             Dim loRemoved As List(Of Vendortemplate) = loTemplates.Where(Function(t) Not loNames.Contains(t.Name, StringComparer.OrdinalIgnoreCase)).ToList
             If loRemoved.Count > 0 Then loHandler.DeleteObjects(loRemoved)
@@ -350,11 +334,7 @@ Public NotInheritable Class clsSharedFunctions
                     loHandler.InsertObjects({New Vendortemplate With {.ID = Guid.NewGuid, .Name = lsName}})
                 End If
             Next
-            loHandler.CommitTransaction()
-        Catch
-            loHandler.RollbackTransaction()
-            Throw
-        End Try
+        End Sub)
         moLogger.Trace("ProcessVendorTemplates.EXIT")
     End Sub
 
@@ -364,11 +344,9 @@ Public NotInheritable Class clsSharedFunctions
     Public Shared Function ProcessVendorTemplatesCustomerUsers() As List(Of String)
         moLogger.Trace("ProcessVendorTemplatesCustomerUsers.ENTER")
         Dim loWarnings As New List(Of String)
-        Dim loTemplateHandler As New MSSQLDataHandler(Of Vendortemplate)(msConnectionstring)
-        loTemplateHandler.BeginTransaction()
-        Try
-            Dim loUserHandler As MSSQLDataHandler(Of User) = SharedHandler(Of User)(loTemplateHandler)
-            Dim loLinkHandler As MSSQLDataHandler(Of VendortemplateUser) = SharedHandler(Of VendortemplateUser)(loTemplateHandler)
+        DataTransaction.Run(Of Vendortemplate)(msConnectionstring, Sub(loTemplateHandler)
+            Dim loUserHandler As MSSQLDataHandler(Of User) = DataTransaction.Join(Of User)(msConnectionstring, loTemplateHandler)
+            Dim loLinkHandler As MSSQLDataHandler(Of VendortemplateUser) = DataTransaction.Join(Of VendortemplateUser)(msConnectionstring, loTemplateHandler)
             Dim loUsers As List(Of User) = loUserHandler.SelectObjects(New Query).ToList
             For Each loTemplate As Vendortemplate In loTemplateHandler.SelectObjects(New Query)
                 Dim loWanted As New List(Of Guid)
@@ -392,11 +370,7 @@ Public NotInheritable Class clsSharedFunctions
                     End If
                 Next
             Next
-            loTemplateHandler.CommitTransaction()
-        Catch
-            loTemplateHandler.RollbackTransaction()
-            Throw
-        End Try
+        End Sub)
         moLogger.Trace("ProcessVendorTemplatesCustomerUsers.EXIT")
         Return loWarnings
     End Function
@@ -408,11 +382,9 @@ Public NotInheritable Class clsSharedFunctions
     Public Shared Function ProcessAssessmentCustomerUsers(psProgramData As String) As List(Of String)
         moLogger.Trace("ProcessAssessmentCustomerUsers.ENTER")
         Dim loWarnings As New List(Of String)
-        Dim loHandler As New MSSQLDataHandler(Of AssessmentUser)(msConnectionstring)
-        loHandler.BeginTransaction()
-        Try
-            Dim loUsers As Dictionary(Of Guid, User) = SharedHandler(Of User)(loHandler).SelectObjects(New Query).ToDictionary(Function(u) u.ID)
-            Dim loAssessments As Dictionary(Of Guid, Assessment) = SharedHandler(Of Assessment)(loHandler).SelectObjects(New Query).ToDictionary(Function(a) a.ID)
+        DataTransaction.Run(Of AssessmentUser)(msConnectionstring, Sub(loHandler)
+            Dim loUsers As Dictionary(Of Guid, User) = DataTransaction.Join(Of User)(msConnectionstring, loHandler).SelectObjects(New Query).ToDictionary(Function(u) u.ID)
+            Dim loAssessments As Dictionary(Of Guid, Assessment) = DataTransaction.Join(Of Assessment)(msConnectionstring, loHandler).SelectObjects(New Query).ToDictionary(Function(a) a.ID)
             For Each loLink As AssessmentUser In loHandler.SelectObjects(New Query)
                 If loLink.UserID = Guid.Empty OrElse Not loAssessments.ContainsKey(loLink.AssessmentID) Then Continue For
                 Dim lsAssessment As String = loAssessments(loLink.AssessmentID).Name
@@ -426,11 +398,7 @@ Public NotInheritable Class clsSharedFunctions
                     loWarnings.Add(lsMsg)
                 End If
             Next
-            loHandler.CommitTransaction()
-        Catch
-            loHandler.RollbackTransaction()
-            Throw
-        End Try
+        End Sub)
         moLogger.Trace("ProcessAssessmentCustomerUsers.EXIT")
         Return loWarnings
     End Function
@@ -440,10 +408,8 @@ Public NotInheritable Class clsSharedFunctions
     ''' </summary>
     Public Shared Sub DB144_UpdateAssessmentSubjects()
         moLogger.Trace("DB144_UpdateAssessmentSubjects.ENTER")
-        Dim loHandler As New MSSQLDataHandler(Of Assessment)(msConnectionstring)
-        loHandler.BeginTransaction()
-        Try
-            Dim loSubjects As MSSQLDataHandler(Of Subject) = SharedHandler(Of Subject)(loHandler)
+        DataTransaction.Run(Of Assessment)(msConnectionstring, Sub(loHandler)
+            Dim loSubjects As MSSQLDataHandler(Of Subject) = DataTransaction.Join(Of Subject)(msConnectionstring, loHandler)
             Dim loQuery As New Query
             loQuery.OrConditions.Add(New WhereCondition("SubjectID", ConditionOperators.Equal, Guid.Empty))
             For Each loAssessment As Assessment In loHandler.SelectObjects(loQuery).ToList
@@ -453,11 +419,7 @@ Public NotInheritable Class clsSharedFunctions
                 loHandler.UpdateObjects({loAssessment})
                 moLogger.Info("DB144_UpdateAssessmentSubjects: Bewertung '{0}' -> Subject {1}", loAssessment.Name, loSubject.ID)
             Next
-            loHandler.CommitTransaction()
-        Catch
-            loHandler.RollbackTransaction()
-            Throw
-        End Try
+        End Sub)
         moLogger.Trace("DB144_UpdateAssessmentSubjects.EXIT")
     End Sub
 
@@ -466,10 +428,8 @@ Public NotInheritable Class clsSharedFunctions
     ''' </summary>
     Public Shared Sub PRG17_UpdateAssessmentStatuus()
         moLogger.Trace("PRG17_UpdateAssessmentStatuus.ENTER")
-        Dim loHandler As New MSSQLDataHandler(Of Assessment)(msConnectionstring)
-        loHandler.BeginTransaction()
-        Try
-            Dim loArchived As New HashSet(Of Guid)(SharedHandler(Of Archive)(loHandler).SelectObjects(New Query).Select(Function(a) a.AssessmentID))
+        DataTransaction.Run(Of Assessment)(msConnectionstring, Sub(loHandler)
+            Dim loArchived As New HashSet(Of Guid)(DataTransaction.Join(Of Archive)(msConnectionstring, loHandler).SelectObjects(New Query).Select(Function(a) a.AssessmentID))
             Dim loQuery As New Query
             loQuery.OrConditions.Add(New WhereCondition("Status", ConditionOperators.NotEqual, Assessment.STATUS_ARCHIVED))
             Dim loChanged As List(Of Assessment) = loHandler.SelectObjects(loQuery).Where(Function(a) loArchived.Contains(a.ID)).ToList
@@ -480,11 +440,7 @@ Public NotInheritable Class clsSharedFunctions
                 loHandler.UpdateObjects(loChanged)
                 moLogger.Info("PRG17_UpdateAssessmentStatuus: {0} Bewertung(en) archiviert", loChanged.Count)
             End If
-            loHandler.CommitTransaction()
-        Catch
-            loHandler.RollbackTransaction()
-            Throw
-        End Try
+        End Sub)
         moLogger.Trace("PRG17_UpdateAssessmentStatuus.EXIT")
     End Sub
 
@@ -494,9 +450,7 @@ Public NotInheritable Class clsSharedFunctions
     Public Shared Sub PRG17_UpdateValueDatasetFilenames(psProgramData As String)
         moLogger.Trace("PRG17_UpdateValueDatasetFilenames.ENTER")
         Dim lsFolder As String = psProgramData & "\actionsets"
-        Dim loHandler As New MSSQLDataHandler(Of Dataset)(msConnectionstring)
-        loHandler.BeginTransaction()
-        Try
+        DataTransaction.Run(Of Dataset)(msConnectionstring, Sub(loHandler)
             Dim loQuery As New Query
             loQuery.OrConditions.Add(New WhereCondition("SetKind", ConditionOperators.Equal, "ValueSet"))
             For Each loDataset As Dataset In loHandler.SelectObjects(loQuery).ToList
@@ -510,11 +464,7 @@ Public NotInheritable Class clsSharedFunctions
                 loHandler.UpdateObjects({loDataset})
                 moLogger.Info("PRG17_UpdateValueDatasetFilenames: Datensatz {0}", lsName)
             Next
-            loHandler.CommitTransaction()
-        Catch
-            loHandler.RollbackTransaction()
-            Throw
-        End Try
+        End Sub)
         moLogger.Trace("PRG17_UpdateValueDatasetFilenames.EXIT")
     End Sub
 
@@ -524,11 +474,9 @@ Public NotInheritable Class clsSharedFunctions
     ''' </summary>
     Public Shared Sub PRG17_RestoreArchivedAssessments(poServer As auditSrv)
         moLogger.Trace("PRG17_RestoreArchivedAssessments.ENTER")
-        Dim loHandler As New MSSQLDataHandler(Of Assessment)(msConnectionstring)
-        loHandler.BeginTransaction()
-        Try
+        DataTransaction.Run(Of Assessment)(msConnectionstring, Sub(loHandler)
             Dim loIDs As New HashSet(Of Guid)(loHandler.SelectObjects(New Query).Select(Function(a) a.ID))
-            For Each loArchive As Archive In SharedHandler(Of Archive)(loHandler).SelectObjects(New Query)
+            For Each loArchive As Archive In DataTransaction.Join(Of Archive)(msConnectionstring, loHandler).SelectObjects(New Query)
                 Dim lsFile As String = poServer.ArchivesDir & "\" & loArchive.AssessmentID.ToString & ".zip"
                 If loIDs.Contains(loArchive.AssessmentID) OrElse Not File.Exists(lsFile) Then Continue For
                 Dim loAssessment As Assessment = ServiceInterchanger.Interchangers.Net.Complex.AssessmentContainer.ReadRecord(Of Assessment)(lsFile, ServiceInterchanger.Interchangers.Net.Complex.AssessmentContainer.ASSESSMENT_ENTRY)
@@ -541,11 +489,7 @@ Public NotInheritable Class clsSharedFunctions
                 loIDs.Add(loAssessment.ID)
                 moLogger.Info("PRG17_RestoreArchivedAssessments: Bewertung '{0}' wiederhergestellt", loAssessment.Name)
             Next
-            loHandler.CommitTransaction()
-        Catch
-            loHandler.RollbackTransaction()
-            Throw
-        End Try
+        End Sub)
         moLogger.Trace("PRG17_RestoreArchivedAssessments.EXIT")
     End Sub
 
@@ -555,11 +499,9 @@ Public NotInheritable Class clsSharedFunctions
     ''' </summary>
     Public Shared Sub PRG19_UpdateDatasetsParentId()
         moLogger.Trace("PRG19_UpdateDatasetsParentId.ENTER")
-        Dim loHandler As New MSSQLDataHandler(Of Dataset)(msConnectionstring)
-        loHandler.BeginTransaction()
-        Try
-            Dim loParents As New HashSet(Of Guid)(SharedHandler(Of Assessment)(loHandler).SelectObjects(New Query).Select(Function(a) a.ID))
-            loParents.UnionWith(SharedHandler(Of Template)(loHandler).SelectObjects(New Query).Select(Function(t) t.ID))
+        DataTransaction.Run(Of Dataset)(msConnectionstring, Sub(loHandler)
+            Dim loParents As New HashSet(Of Guid)(DataTransaction.Join(Of Assessment)(msConnectionstring, loHandler).SelectObjects(New Query).Select(Function(a) a.ID))
+            loParents.UnionWith(DataTransaction.Join(Of Template)(msConnectionstring, loHandler).SelectObjects(New Query).Select(Function(t) t.ID))
             Dim loQuery As New Query
             loQuery.OrConditions.Add(New WhereCondition("ParentId", ConditionOperators.NotEqual, Guid.Empty))
             Dim loChanged As List(Of Dataset) = loHandler.SelectObjects(loQuery).Where(Function(d) Not loParents.Contains(d.ParentId)).ToList
@@ -570,11 +512,7 @@ Public NotInheritable Class clsSharedFunctions
                 loHandler.UpdateObjects(loChanged)
                 moLogger.Info("PRG19_UpdateDatasetsParentId: {0} Datensatz/-sätze ohne Eltern", loChanged.Count)
             End If
-            loHandler.CommitTransaction()
-        Catch
-            loHandler.RollbackTransaction()
-            Throw
-        End Try
+        End Sub)
         moLogger.Trace("PRG19_UpdateDatasetsParentId.EXIT")
     End Sub
 #End Region
@@ -637,13 +575,6 @@ Public NotInheritable Class clsSharedFunctions
         Dim loQuery As New Query
         loQuery.OrConditions.Add(New WhereCondition("Kind", ConditionOperators.Equal, psKind))
         Return loQuery
-    End Function
-
-    ''' <summary>
-    ''' A handler of another record type in the same transaction.
-    ''' </summary>
-    Private Shared Function SharedHandler(Of T As Record)(poHandler As Object) As MSSQLDataHandler(Of T)
-        Return New MSSQLDataHandler(Of T)(msConnectionstring) With {.DBConnection = poHandler.DBConnection, .Transaction = poHandler.Transaction}
     End Function
 #End Region
 

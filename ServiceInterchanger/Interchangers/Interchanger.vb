@@ -146,25 +146,14 @@ Namespace Interchangers
         ''' Runs pfWork with a data handler of T in one transaction: committed when it returns, rolled back when it throws.
         ''' </summary>
         Protected Shared Function UseData(Of T As Record, TResult)(pfWork As Func(Of MSSQLDataHandler(Of T), TResult)) As TResult
-            Dim loHandler As New MSSQLDataHandler(Of T)(MSSQLConnectionString)
-            loHandler.BeginTransaction()
-            Try
-                UseData = pfWork(loHandler)
-                loHandler.CommitTransaction()
-            Catch
-                loHandler.RollbackTransaction()
-                Throw
-            End Try
+            Return DataTransaction.Run(Of T, TResult)(MSSQLConnectionString, pfWork)
         End Function
 
         ''' <summary>
         ''' A data handler of T that works in the connection and transaction of poHandler.
         ''' </summary>
         Protected Shared Function JoinData(Of T As Record)(poHandler As Object) As MSSQLDataHandler(Of T)
-            Dim loHandler As New MSSQLDataHandler(Of T)(MSSQLConnectionString)
-            loHandler.DBConnection = poHandler.DBConnection
-            loHandler.Transaction = poHandler.Transaction
-            Return loHandler
+            Return DataTransaction.Join(Of T)(MSSQLConnectionString, poHandler)
         End Function
 
 #End Region
