@@ -74,6 +74,27 @@ Namespace Interchangers.Net.Simple
     End Class
 
     ''' <summary>
+    ''' POST: does Work with the posted TPosted and a data handler of T in one transaction; answers how many rows.
+    ''' </summary>
+    Public MustInherit Class DAOPostedInterchanger(Of TPosted, T As Record)
+        Inherits DAOInterchanger
+
+        Public Sub New()
+            MyBase.New(MethodTypes.POST)
+        End Sub
+
+        Protected MustOverride Function Work(poHandler As MSSQLDataHandler(Of T), poPosted As TPosted) As Long
+
+        Protected Overrides Function Process(poContext As HttpListenerContext) As Object
+            moLogger.Trace("Process.ENTER")
+            Dim loPosted As TPosted = ReadXml(Of TPosted)(poContext)
+            Process = UseData(Of T, Long)(Function(loHandler) Work(loHandler, loPosted))
+            moLogger.Trace("Process.EXIT")
+        End Function
+
+    End Class
+
+    ''' <summary>
     ''' POST: writes the posted records of T in one transaction and answers how many were written.
     ''' </summary>
     Public MustInherit Class DAOWriteInterchanger(Of T As Record)

@@ -32,17 +32,10 @@ Namespace Interchangers.Net.Simple.Posts
     ''' Inserts one posted Archives record.
     ''' </summary>
     Public Class DAOCreateArchiveRecord
-        Inherits DAOInterchanger
+        Inherits DAOPostedInterchanger(Of Archive, Archive)
 
-        Public Sub New()
-            MyBase.New(MethodTypes.POST)
-        End Sub
-
-        Protected Overrides Function Process(poContext As HttpListenerContext) As Object
-            moLogger.Trace("Process.ENTER")
-            Dim loArchive As Archive = ReadXml(Of Archive)(poContext)
-            Process = UseData(Of Archive, Long)(Function(loHandler) loHandler.InsertObjects(New List(Of Archive) From {loArchive}))
-            moLogger.Trace("Process.EXIT")
+        Protected Overrides Function Work(poHandler As MSSQLDataHandler(Of Archive), poPosted As Archive) As Long
+            Return poHandler.InsertObjects(New List(Of Archive) From {poPosted})
         End Function
 
     End Class

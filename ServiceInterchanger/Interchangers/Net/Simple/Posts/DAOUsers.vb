@@ -22,17 +22,10 @@ Namespace Interchangers.Net.Simple.Posts
     ''' Sets the posted Query's SetValues on the UserAbsences rows that it selects; answers how many.
     ''' </summary>
     Public Class DAOUpdateUserAbsencesByQuery
-        Inherits DAOInterchanger
+        Inherits DAOPostedInterchanger(Of Query, UserAbsence)
 
-        Public Sub New()
-            MyBase.New(MethodTypes.POST)
-        End Sub
-
-        Protected Overrides Function Process(poContext As HttpListenerContext) As Object
-            moLogger.Trace("Process.ENTER")
-            Dim loQuery As Query = ReadXml(Of Query)(poContext)
-            Process = UseData(Of UserAbsence, Long)(Function(loHandler) loHandler.UpdateObjects(loQuery))
-            moLogger.Trace("Process.EXIT")
+        Protected Overrides Function Work(poHandler As MSSQLDataHandler(Of UserAbsence), poPosted As Query) As Long
+            Return poHandler.UpdateObjects(poPosted)
         End Function
 
     End Class
@@ -41,17 +34,10 @@ Namespace Interchangers.Net.Simple.Posts
     ''' Deletes the UserAbsences rows that the posted Query selects; answers how many.
     ''' </summary>
     Public Class DAODeleteUserAbsencesByQuery
-        Inherits DAOInterchanger
+        Inherits DAOPostedInterchanger(Of Query, UserAbsence)
 
-        Public Sub New()
-            MyBase.New(MethodTypes.POST)
-        End Sub
-
-        Protected Overrides Function Process(poContext As HttpListenerContext) As Object
-            moLogger.Trace("Process.ENTER")
-            Dim loQuery As Query = ReadXml(Of Query)(poContext)
-            Process = UseData(Of UserAbsence, Long)(Function(loHandler) loHandler.DeleteObjects(loQuery))
-            moLogger.Trace("Process.EXIT")
+        Protected Overrides Function Work(poHandler As MSSQLDataHandler(Of UserAbsence), poPosted As Query) As Long
+            Return poHandler.DeleteObjects(poPosted)
         End Function
 
     End Class
