@@ -144,7 +144,9 @@ Public Class DataHandlerTests
         Dim loRef As New ExternalReference With {.ID = Guid.NewGuid, .Name = "R", .Url = "http://example.invalid", .AccessKey = "geheim"}
         Run(Of ExternalReference, Long)(Function(h) h.InsertObjects({loRef}))
 
-        Assert.Equal(helper.CryptoHandler.encryptTripleDES("geheim"), RawColumn("ExternalReferences", "AccessKey", loRef.ID))
+        Dim lsStored As String = RawColumn("ExternalReferences", "AccessKey", loRef.ID)
+        Assert.DoesNotContain("geheim", lsStored)
+        Assert.Equal(helper.CryptoHandler.encryptTripleDES("geheim"), lsStored)
         Assert.Equal("geheim", SelectWhere(Of ExternalReference)("ID", loRef.ID).Single.AccessKey)
     End Sub
 

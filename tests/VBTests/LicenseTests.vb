@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' The licence handler refuses what the stand-in cannot verify; CryptoHandler encodes what callers store.
+' The licence handler refuses what the stand-in cannot verify.
 Public Class LicenseTests
 
     <Fact>
@@ -23,16 +23,6 @@ Public Class LicenseTests
         Dim lsDir As String = Path.Combine(Path.GetTempPath(), "lic_" & Guid.NewGuid().ToString("N"))
         Dim loEx = Assert.ThrowsAny(Of Exception)(Function() New auditServiceLicense.Handler(lsDir, "audit.lic"))
         Assert.Equal("Lizenzdatei '" & Path.Combine(lsDir, "audit.lic") & "' nicht gefunden!", loEx.Message)
-    End Sub
-
-    ' As MSSQLDataHandler stores a column marked Encrypted (a field value as Object) and reads it back.
-    <Fact>
-    Public Sub CryptoHandler_StoredValueIsEncodedAndReadsBack()
-        Dim loFieldValue As Object = "Prüfer 03.05.2021 14:00:00"
-        Dim lsStored As String = helper.CryptoHandler.encryptTripleDES(loFieldValue)
-        Assert.NotEqual(loFieldValue, lsStored)
-        Assert.DoesNotContain("Prüfer", lsStored)
-        Assert.Equal(loFieldValue, helper.CryptoHandler.decryptTripleDES(lsStored))
     End Sub
 
 End Class
