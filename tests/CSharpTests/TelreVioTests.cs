@@ -122,8 +122,10 @@ public class TelreVioTests
         s.AddWhere("day", ComparisonOperator.EqualsTo, new Date(At));
         s.AddWhere("d", ComparisonOperator.LessThan, new DateAndTime(At));
         s.AddWhere("tod", ComparisonOperator.GreaterThan, new Time(At));
+        s.AddWhere(new TelreVio.Functions.DateTime.TimePart(d), ComparisonOperator.GreaterOrEquals, new Time(12, 0, 0));
         Assert.Equal("SELECT (date_part('year', \"d\")), (date_part('month', \"d\")), (date_part('day', \"d\")), (date_part('hour', \"d\")), "
-            + "(date_part('minute', \"d\")), (date_part('second', \"d\")), (date_trunc('day', \"d\")), (to_char(\"d\", 'HH24:MI:SS')) FROM \"t\" "
-            + "WHERE (\"day\" = DATE '2026-12-15') AND (\"d\" < TIMESTAMP '2026-12-15 13:04:09') AND (\"tod\" > TIME '13:04:09')", s.Build());
+            + "(date_part('minute', \"d\")), (date_part('second', \"d\")), (date_trunc('day', \"d\")), (CAST(\"d\" AS TIME)) FROM \"t\" "
+            + "WHERE (\"day\" = DATE '2026-12-15') AND (\"d\" < TIMESTAMP '2026-12-15 13:04:09') AND (\"tod\" > TIME '13:04:09') "
+            + "AND (CAST(\"d\" AS TIME) >= TIME '12:00:00')", s.Build());
     }
 }

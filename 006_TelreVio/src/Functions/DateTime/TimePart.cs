@@ -30,7 +30,7 @@ namespace TelreVio.Functions.DateTime
 		
 		protected override string DeclareValuePostgreSQL()
 		{
-			return string.Format("to_char({0}, 'HH24:MI:SS')", ResolvedParams());
+			return string.Format("CAST({0} AS TIME)", ResolvedParams());
 		}
 		/// <summary>
 		/// The expression form reuses the declaration form for every engine.
