@@ -316,12 +316,13 @@ Public Class SystemConfigDialog
 
     Private Sub txtMaskedTimeout_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) _
         Handles txtMaskedTimeout.TextChanged
-        ' Mask "00" allows 0 to 99. Empty or partial input that is not numeric falls back to 5
-        ' seconds. Under Mono, setting the Mask inside InitializeComponent already fires this, before any
-        ' settings are loaded.
+        ' Mask "00" allows 0 to 99. The text is read without the prompt characters that Mono leaves in
+        ' unfilled positions; empty input falls back to 5 seconds. Under Mono, setting the Mask inside
+        ' InitializeComponent already fires this, before any settings are loaded.
         If moSystemSettings Is Nothing Then Exit Sub
-        If IsNumeric(Me.txtMaskedTimeout.Text) Then
-            moSystemSettings.ConnectTimeout = CType(Me.txtMaskedTimeout.Text, Integer)
+        Dim lsTimeout As String = Me.txtMaskedTimeout.Text.Replace(Me.txtMaskedTimeout.PromptChar, "")
+        If IsNumeric(lsTimeout) Then
+            moSystemSettings.ConnectTimeout = CType(lsTimeout, Integer)
         Else
             moSystemSettings.ConnectTimeout = 5
         End If

@@ -80,17 +80,20 @@ Public Class SettingsScreenTests
     Public Sub Screen_ShowsTheFile_SavesChangesAndListeners_PasswordEncrypted()
         Dim lsDir As String = NewFolder()
         Dim lsFile As String = Path.Combine(lsDir, "SystemConfig.xml")
-        SaveSystemConfig(Settings(DataSourceOf(moServer), "Geheim!1", Path.Combine(lsDir, "data"), "http://127.0.0.1:7771/a/", "http://127.0.0.1:7772/b/"), lsFile)
+        Dim loSettings As SystemSettings = Settings(DataSourceOf(moServer), "Geheim!1", Path.Combine(lsDir, "data"), "http://127.0.0.1:7771/a/", "http://127.0.0.1:7772/b/")
+        loSettings.ConnectTimeout = 7
+        SaveSystemConfig(loSettings, lsFile)
 
         Dim loResult = RunScreen(lsDir, Sub(f)
                                             Assert.Equal(DataSourceOf(moServer), Ctl(Of TextBox)(f, "txtDatasource").Text)
                                             Assert.Equal("sa", Ctl(Of TextBox)(f, "txtUserID").Text)
                                             Assert.Equal("Geheim!1", Ctl(Of TextBox)(f, "txtPassword").Text)
                                             Assert.True(Ctl(Of TextBox)(f, "txtPassword").UseSystemPasswordChar)
-                                            Assert.Equal("5", Ctl(Of MaskedTextBox)(f, "txtMaskedTimeout").Text)
+                                            Assert.Equal("7", Ctl(Of MaskedTextBox)(f, "txtMaskedTimeout").Text)
                                             Assert.Equal({"http://127.0.0.1:7771/a/", "http://127.0.0.1:7772/b/"}, Ctl(Of ListBox)(f, "lbListenerPrefix").Items.Cast(Of String))
 
                                             Ctl(Of TextBox)(f, "txtUserID").Text = "pruefer"
+                                            Ctl(Of MaskedTextBox)(f, "txtMaskedTimeout").Text = "8"
                                             Ctl(Of TextBox)(f, "txtListenerPrefix").Text = "http://127.0.0.1:7773/c/"
                                             Ctl(Of Button)(f, "btnAddLIstenetPrefix").PerformClick()
                                             Ctl(Of ListBox)(f, "lbListenerPrefix").SelectedIndex = 0
@@ -105,6 +108,7 @@ Public Class SettingsScreenTests
         Assert.Equal({"Verbindungstest erfolgreich!", "Die SystemConfig.xml jetzt speichern?"}, moBoxes)
         Dim loSaved = LoadSystemConfig(lsFile, checkScope.TESTSCOPE)
         Assert.Equal("pruefer", loSaved.UserID)
+        Assert.Equal(8, loSaved.ConnectTimeout)
         Assert.Equal({"http://127.0.0.1:7772/b/", "http://127.0.0.1:7773/c/"}, loSaved.Listeners.Select(Function(l) l.Prefix))
         Assert.DoesNotContain("Geheim!1", File.ReadAllText(lsFile))
         Assert.Equal("Geheim!1", helper.CryptoHandler.decryptTripleDES(loSaved.Password))
