@@ -77,6 +77,21 @@ Public Class ServerTests
         Assert.Equal(200, moHost.Send("DAOReadAllUsers").Status)
     End Sub
 
+    ' Mono answers a POST without Content-Length with 411 itself and closes the response, yet hands the request on:
+    ' its answer can no longer be written, and that request alone ends.
+    <Fact>
+    Public Sub AnswerNoLongerWritable_ServerGoesOn()
+        Dim loUri As New Uri(moHost.Prefix)
+        Using loClient As New System.Net.Sockets.TcpClient(loUri.Host, loUri.Port)
+            Dim lbyRequest = Text.Encoding.ASCII.GetBytes("POST " & loUri.AbsolutePath & "?req=TEXT&resp=TEXT&action=DummyTestInterchanger&winuser=x HTTP/1.1" &
+                                                          vbCrLf & "Host: " & loUri.Authority & vbCrLf & vbCrLf)
+            loClient.GetStream.Write(lbyRequest, 0, lbyRequest.Length)
+            Assert.StartsWith("HTTP/1.1 411", New IO.StreamReader(loClient.GetStream).ReadLine)
+        End Using
+        Threading.Thread.Sleep(500)
+        Assert.Equal(200, moHost.Send("CheckServerAvailability").Status)
+    End Sub
+
     <Fact>
     Public Sub CheckServerAvailability_TimeAndVersion()
         Dim loInfo = moHost.SendXml(Of ServerAvailability)("CheckServerAvailability")

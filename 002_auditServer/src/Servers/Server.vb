@@ -123,13 +123,18 @@ Namespace Servers
 				Else
 					moLogger.Error(eEx, "CreateResponse: {0}", eEx.Message)
 				End If
-				With poContext.Response
-					.StatusCode = 500
-					.StatusDescription = System.Net.WebUtility.HtmlEncode(eEx.Message.Replace(vbCrLf, "<br>").Replace(vbCr, "<br>").Replace(vbLf, "<br>"))
-					.KeepAlive = False
-					.OutputStream.Dispose()
-					.Close()
-				End With
+				Try
+					With poContext.Response
+						.StatusCode = 500
+						.StatusDescription = System.Net.WebUtility.HtmlEncode(eEx.Message.Replace(vbCrLf, "<br>").Replace(vbCr, "<br>").Replace(vbLf, "<br>"))
+						.KeepAlive = False
+						.OutputStream.Dispose()
+						.Close()
+					End With
+				Catch eAnswerEx As Exception
+					' The response is closed or its headers are sent (the client went away): this request ends here.
+					moLogger.Error(eAnswerEx, "CreateResponse: answer could not be written: {0}", eAnswerEx.Message)
+				End Try
 
 			Finally
 				oInterchanger = Nothing
