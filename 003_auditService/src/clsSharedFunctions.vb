@@ -393,7 +393,7 @@ Public NotInheritable Class clsSharedFunctions
                 ElseIf Not loUsers(loLink.UserID).Active Then
                     Dim lsWinLogin As String = loUsers(loLink.UserID).WinLogin
                     Dim lsMsg As String = String.Format("Der Benutzer '{0}' der Bewertung '{1}' ist nicht mehr lizenziert.", lsWinLogin, lsAssessment)
-                    Dim lsWorkingCopy As String = psProgramData & "\assessments\" & loLink.AssessmentID.ToString & "\" & lsWinLogin & ".zip"
+                    Dim lsWorkingCopy As String = psProgramData & "\assessments\" & loLink.AssessmentID.ToString & "\" & ServiceInterchanger.Interchangers.Net.Complex.AssessmentContainer.LoginFileName(lsWinLogin) & ".zip"
                     If File.Exists(lsWorkingCopy) Then lsMsg &= String.Format(" Seine Arbeitskopie '{0}' ist noch vorhanden.", lsWorkingCopy)
                     loWarnings.Add(lsMsg)
                 End If

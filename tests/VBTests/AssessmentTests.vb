@@ -22,8 +22,10 @@ Public Class AssessmentTests
         moHost = poHost
         Dim loTemplate As New Template With {.ID = moTemplateId, .Name = "Vorlage", .Version = "1"}
         Assert.Equal(200, moHost.Send("InstallTemplateContainer", Container(loTemplate, ValueSet(4, 2)), psReq:="BINARY").Status)
-        moUser = NewUser()
-        moMember = NewUser()
+        ' Logins as the licence lists them (DOMAIN\user); the member has the same user name in another domain.
+        Dim lsName As String = "a" & Guid.NewGuid.ToString("N").Substring(0, 12)
+        moUser = NewUser("DOM\" & lsName)
+        moMember = NewUser("OTHER\" & lsName)
         moGroup = New Usergroup With {.ID = Guid.NewGuid, .Name = "Prüfer"}
         moHost.Insert(moGroup)
         moHost.Insert(New UsergroupUser With {.ID = Guid.NewGuid, .UsergroupID = moGroup.ID, .UserID = moMember.ID})
@@ -31,9 +33,8 @@ Public Class AssessmentTests
 
 #Region "Helpers"
 
-    Private Function NewUser() As User
-        Dim loUser As New User With {.ID = Guid.NewGuid, .Name = "Test", .Roles = "user", .Active = True}
-        loUser.WinLogin = "a" & loUser.ID.ToString("N").Substring(0, 12)
+    Private Function NewUser(psWinLogin As String) As User
+        Dim loUser As New User With {.ID = Guid.NewGuid, .Name = "Test", .Roles = "user", .Active = True, .WinLogin = psWinLogin}
         moHost.Insert(loUser)
         Return loUser
     End Function
@@ -150,7 +151,7 @@ Public Class AssessmentTests
     Public Sub UpdateContainerPermissions_WritesTheAssessmentUsers()
         Dim loAssessment = Create()
         Dim loUsers = UsersOf(loAssessment.ID)
-        Dim loOther = NewUser()
+        Dim loOther = NewUser("DOM\andere")
         loUsers.First(Function(u) u.UserID = moUser.ID).UserID = loOther.ID
         moHost.SendXml(Of Long)("DAOUpdateAssessmentUsers", loUsers)
         Assert.Equal(2, Post("UpdateContainerPermissions", loAssessment.ID).Xml(Of List(Of AssessmentUser)).Count)

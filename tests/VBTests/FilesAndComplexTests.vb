@@ -63,6 +63,7 @@ Public Class FilesAndComplexTests
         File.WriteAllText(Path.Combine(moHost.DataFolder, "secret.txt"), "x")
         AssertRefused(moHost.Send("DownloadResource", psResp:="BINARY", psQuery:=Q("filename", "..\secret.txt")), "Ungültiger Dateiname")
         AssertRefused(moHost.Send("DeleteTempFile", {}, psQuery:=Q("filename", "../secret.txt")), "Ungültiger Dateiname")
+        AssertRefused(moHost.Send("DownloadAssessmentWC", psResp:="BINARY", psWinUser:="..\secret", psQuery:=Q("id", Guid.NewGuid.ToString)), "Ungültiger Dateiname")
         Assert.True(File.Exists(Path.Combine(moHost.DataFolder, "secret.txt")))
     End Sub
 

@@ -34,6 +34,8 @@ Namespace Interchangers.Net.Complex
         Public Const TEMPLATE_ENTRY As String = "template.xml"
         Public Const PERMISSIONS_ENTRY As String = "permissions.xml"
         Public Const SETS_FOLDER As String = "sets/"
+        ''' <summary>Stands for the "\" of a login DOMAIN\user in file names (LoginFileName).</summary>
+        Public Const DOMAIN_SEPARATOR As String = ","
 
         Public Shared Function SetEntry(peKind As SetKinds) As String
             Return SETS_FOLDER & peKind.ToString & ".xml"
@@ -52,9 +54,19 @@ Namespace Interchangers.Net.Complex
             Return Path.Combine(Interchanger.AssessmentsFolder, poId.ToString)
         End Function
 
-        ''' <summary>AssessmentsFolder\&lt;id&gt;\&lt;winuser&gt;.zip</summary>
+        ''' <summary>AssessmentsFolder\&lt;id&gt;\&lt;winuser as LoginFileName&gt;.zip</summary>
         Public Shared Function WorkingCopyFile(poId As Guid, psWinUser As String) As String
-            Return SafeFile(WorkingCopyFolder(poId), psWinUser & ".zip")
+            Return SafeFile(WorkingCopyFolder(poId), LoginFileName(psWinUser) & ".zip")
+        End Function
+
+        ''' <summary>
+        ''' A login as part of a file name: DOMAIN\user is written DOMAIN,user (DOMAIN_SEPARATOR), so that users of the
+        ''' same name in different domains get files of their own. Any other "\" is kept, so SafeFile refuses e.g. "..\x".
+        ''' </summary>
+        Public Shared Function LoginFileName(psWinUser As String) As String
+            Dim lsParts As String() = Split(psWinUser, "\")
+            If lsParts.Length <> 2 OrElse lsParts(0).Trim("."c, " "c) = "" Then Return psWinUser
+            Return lsParts(0) & DOMAIN_SEPARATOR & lsParts(1)
         End Function
 
         ''' <summary>AssessmentsFolder\&lt;id&gt;\history</summary>
@@ -64,10 +76,10 @@ Namespace Interchangers.Net.Complex
 
         ''' <summary>
         ''' A new file of the history: HistoryFolder\&lt;yyyyMMddHHmmssfff&gt;_&lt;name&gt;.zip, name being the winuser
-        ''' of a working copy (or e.g. "container" for a replaced container). Sorting by name sorts by time.
+        ''' (as LoginFileName) of a working copy (or e.g. "container" for a replaced container). Sorting by name sorts by time.
         ''' </summary>
         Public Shared Function NewHistoryFile(poId As Guid, psName As String) As String
-            Return SafeFile(HistoryFolder(poId), Now.ToString("yyyyMMddHHmmssfff") & "_" & psName & ".zip")
+            Return SafeFile(HistoryFolder(poId), Now.ToString("yyyyMMddHHmmssfff") & "_" & LoginFileName(psName) & ".zip")
         End Function
 
         ''' <summary>A new backup of a container: BackupsFolder\&lt;id&gt;_&lt;yyyyMMddHHmmssfff&gt;.zip</summary>

@@ -212,7 +212,7 @@ Namespace Interchangers.Net.Complex
             For Each lsFile As String In Directory.GetFiles(AssessmentContainer.WorkingCopyFolder(loId), "*.zip")
                 If Path.GetFileName(lsFile).Equals(Path.GetFileName(lsOwn), StringComparison.OrdinalIgnoreCase) Then Continue For
                 Dim loFile As New FileInfo(lsFile)
-                loInfos.Add(New MergeTargetInfo With {.WinLogin = Path.GetFileNameWithoutExtension(lsFile), .ChangedAt = loFile.LastWriteTime, .Size = loFile.Length})
+                loInfos.Add(New MergeTargetInfo With {.WinLogin = Path.GetFileNameWithoutExtension(lsFile).Replace(AssessmentContainer.DOMAIN_SEPARATOR, "\"), .ChangedAt = loFile.LastWriteTime, .Size = loFile.Length})
             Next
             Return loInfos.OrderBy(Function(loInfo) loInfo.WinLogin, StringComparer.OrdinalIgnoreCase).ToList
         End Function
