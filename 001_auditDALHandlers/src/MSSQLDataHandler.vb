@@ -32,7 +32,7 @@ Public Class MSSQLDataHandler(Of T As Record)
         Else
             moLogger.Info("BeginTransaction: DBConnection is not Nothing")
         End If
-        DBConnection.Open()
+        If DBConnection.State <> ConnectionState.Open Then DBConnection.Open()
 
         If Transaction Is Nothing Then
             Transaction = DBConnection.BeginTransaction("SampleTransaction")
@@ -239,6 +239,7 @@ Public Class MSSQLDataHandler(Of T As Record)
         'template-Object erzeugen
         Dim nrUpdated As Long = 0
         Dim oTemplate As SqlCommand = Nothing
+        If Not poInstances.Any Then Return nrUpdated
 
         Try
             oTemplate = BuildMSSQLUpdateCommand(GetTablename(), poInstances(0))
@@ -254,8 +255,15 @@ Public Class MSSQLDataHandler(Of T As Record)
                             If SavePassword Then
                                 If oField.GetValue(oInstance) Is Nothing Then
                                     .Parameters("@" & oColumnName).Value = DBNull.Value
+                                ElseIf oColumnName.ToUpper = "PASSWORT" Then
+                                    .Parameters("@" & oColumnName).Value = GetHash(oField.GetValue(oInstance))
                                 Else
-                                    .Parameters("@" & oColumnName).Value = oField.GetValue(oInstance)
+                                    Dim oEncryped As Encrypted = oField.GetCustomAttribute(GetType(Encrypted))
+                                    If oEncryped Is Nothing OrElse Not oEncryped.Encrypted Then
+                                        .Parameters("@" & oColumnName).Value = oField.GetValue(oInstance)
+                                    Else
+                                        .Parameters("@" & oColumnName).Value = CryptoHandler.encryptTripleDES(oField.GetValue(oInstance))
+                                    End If
                                 End If
                             Else
                                 If oColumnName.ToUpper <> "PASSWORT" Then
@@ -376,6 +384,7 @@ Public Class MSSQLDataHandler(Of T As Record)
 
         'template-Object erzeugen
         Dim nrInserted As Long = 0
+        If Not poInstances.Any Then Return nrInserted
         Dim oTemplate As SqlCommand = BuildMSSQLInsertCommand(GetTablename(), poInstances(0))
         '...und in Schleife zum Einsatz bringen
         Try

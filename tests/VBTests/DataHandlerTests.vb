@@ -19,8 +19,9 @@ Public Class DataHandlerTests
     End Sub
 
     ''' <summary>Runs the work in one committed transaction, as the callers do.</summary>
-    Private Function Run(Of TRecord As auditDAO.Records.Record, TResult)(poWork As Func(Of MSSQLDataHandler(Of TRecord), TResult), Optional pbSelectPasswordHash As Boolean = False) As TResult
-        Dim loHandler As New MSSQLDataHandler(Of TRecord)(moServer.ConnectionString) With {.SelectPasswordHash = pbSelectPasswordHash}
+    Private Function Run(Of TRecord As auditDAO.Records.Record, TResult)(poWork As Func(Of MSSQLDataHandler(Of TRecord), TResult), Optional pbSelectPasswordHash As Boolean = False,
+                                                                         Optional pbSavePassword As Boolean = False) As TResult
+        Dim loHandler As New MSSQLDataHandler(Of TRecord)(moServer.ConnectionString) With {.SelectPasswordHash = pbSelectPasswordHash, .SavePassword = pbSavePassword}
         loHandler.BeginTransaction()
         Try
             Dim loResult = poWork(loHandler)
@@ -69,6 +70,10 @@ Public Class DataHandlerTests
 
         Dim liAll = Run(Of Assessment, Integer)(Function(h) h.SelectObjects(Nothing).Count)
         Assert.True(liAll >= 3)
+
+        ' An empty list writes nothing
+        Assert.Equal(0L, Run(Of Assessment, Long)(Function(h) h.InsertObjects(New List(Of Assessment))))
+        Assert.Equal(0L, Run(Of Assessment, Long)(Function(h) h.UpdateObjects(New List(Of Assessment))))
     End Sub
 
     <Fact>
@@ -148,6 +153,10 @@ Public Class DataHandlerTests
         Assert.DoesNotContain("geheim", lsStored)
         Assert.Equal(helper.CryptoHandler.encryptTripleDES("geheim"), lsStored)
         Assert.Equal("geheim", SelectWhere(Of ExternalReference)("ID", loRef.ID).Single.AccessKey)
+
+        loRef.AccessKey = "neu"
+        Run(Of ExternalReference, Long)(Function(h) h.UpdateObjects({loRef}), pbSavePassword:=True)
+        Assert.Equal(helper.CryptoHandler.encryptTripleDES("neu"), RawColumn("ExternalReferences", "AccessKey", loRef.ID))
     End Sub
 
     <Fact>
@@ -163,6 +172,13 @@ Public Class DataHandlerTests
         Dim loQuery As New Query
         loQuery.OrConditions.Add(New WhereCondition("ID", ConditionOperators.Equal, loUser.ID))
         Assert.Equal(lsStored, Run(Of User, String)(Function(h) h.SelectObjects(loQuery).Single.Passwort, pbSelectPasswordHash:=True))
+
+        ' SavePassword: an update stores the new password hashed, as an insert does
+        Dim loOther As New User With {.ID = Guid.NewGuid, .WinLogin = "DOM\pw2", .Active = True, .Passwort = "neu"}
+        Run(Of User, Long)(Function(h) h.InsertObjects({loOther}))
+        loUser.Passwort = "neu"
+        Run(Of User, Long)(Function(h) h.UpdateObjects({loUser}), pbSavePassword:=True)
+        Assert.Equal(RawColumn("Users", "Passwort", loOther.ID), RawColumn("Users", "Passwort", loUser.ID))
     End Sub
 
 #End Region
