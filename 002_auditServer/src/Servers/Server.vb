@@ -36,14 +36,14 @@ Namespace Servers
 					moLogger.Trace("RegisterInterchanger.{0}", .GetType.ToString)
 				End If
 			End With
-			If moResponses.ContainsKey(poInterchanger.ActionKey.ToUpper) Then
-				moResponses.Remove(poInterchanger.ActionKey.ToUpper)
+			sKey = poInterchanger.RequestContentType.ToString.ToUpper & "_" & poInterchanger.ResponseContentType.ToString.ToUpper & "_" & poInterchanger.RequestMethodType.ToString.ToUpper & "_" & poInterchanger.ActionKey.ToUpper
+			If moResponses.ContainsKey(sKey) Then
+				moResponses.Remove(sKey)
 			End If
 
 			If (MaxRequestDuration < poInterchanger.RequestDuration) Then
 				MaxRequestDuration = poInterchanger.RequestDuration
 			End If
-			sKey = poInterchanger.RequestContentType.ToString.ToUpper & "_" & poInterchanger.ResponseContentType.ToString.ToUpper & "_" & poInterchanger.RequestMethodType.ToString.ToUpper & "_" & poInterchanger.ActionKey.ToUpper
 			moResponses.Add(sKey, poInterchanger)
 		End Sub
 
