@@ -41,7 +41,8 @@ public class TelreVioTests
         Assert.Equal(expected, s.Build());
     }
 
-    // PostgreSQL writes a date-time as a TIMESTAMP literal, not SQLite's Datetime(...).
+    // PostgreSQL writes a date-time as a TIMESTAMP literal, not SQLite's Datetime(...); a German culture
+    // (date separator ".") changes no literal.
     [Theory]
     [InlineData("MSSQL", "INSERT INTO [users] ([id], [name], [active], [created])  VALUES ('" + Id + "', 'O''Neil', 1, '2026/12/15 13:04:09') ")]
     [InlineData("SQLite", "INSERT INTO [users] ([id], [name], [active], [created])  VALUES ('" + Id + "', 'O''Neil', 1, Datetime('2026-12-15 13:04:09')) ")]
@@ -52,7 +53,10 @@ public class TelreVioTests
         Use(provider);
         InsertStatement s = new InsertStatement().AddTable("users").AddPair(new Field("id"), new Guid(Id)).AddPair(new Field("name"), new Text("O'Neil"))
             .AddPair(new Field("active"), new Boolean(true)).AddPair(new Field("created"), new DateAndTime(At));
-        Assert.Equal(expected, s.Build());
+        System.Globalization.CultureInfo culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+        System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+        try { Assert.Equal(expected, s.Build()); }
+        finally { System.Threading.Thread.CurrentThread.CurrentCulture = culture; }
     }
 
     [Theory]
@@ -66,17 +70,18 @@ public class TelreVioTests
         Assert.Equal(expected, s.Build());
     }
 
-    // The wildcard * becomes each dialect's own; SQLite names its escape character.
+    // The wildcards * and ? become each dialect's own, a literal _ is escaped where it is a wildcard;
+    // SQLite names its escape character.
     [Theory]
-    [InlineData("MSSQL", "DELETE FROM [users] WHERE ([visits] = 0) OR ([name] LIKE 'A%')")]
-    [InlineData("SQLite", "DELETE FROM [users] WHERE ([visits] = 0) OR ([name] LIKE 'A%' ESCAPE '\\')")]
-    [InlineData("MSACCESS", "DELETE FROM [users] WHERE ([visits] = 0) OR ([name] LIKE 'A*')")]
+    [InlineData("MSSQL", "DELETE FROM [users] WHERE ([visits] = 0) OR ([name] LIKE 'A_[_]%')")]
+    [InlineData("SQLite", "DELETE FROM [users] WHERE ([visits] = 0) OR ([name] LIKE 'A_\\_%' ESCAPE '\\')")]
+    [InlineData("MSACCESS", "DELETE FROM [users] WHERE ([visits] = 0) OR ([name] LIKE 'A?_*')")]
     public void Delete(string provider, string expected)
     {
         Use(provider);
         DeleteStatement s = new DeleteStatement().AddTable("users");
         s.AddWhere("visits", ComparisonOperator.EqualsTo, new Numeric(0));
-        s.AddWhere(LogicOperator.Or, new Field("name"), ComparisonOperator.Like, new WildcardText("A*"));
+        s.AddWhere(LogicOperator.Or, new Field("name"), ComparisonOperator.Like, new WildcardText("A?_*"));
         Assert.Equal(expected, s.Build());
     }
 
@@ -108,6 +113,40 @@ public class TelreVioTests
         SelectStatement s = new SelectStatement().AddField("x").AddTable("a")
             .AddJoin(JoinType.OuterJoin, new Table("b"), new Comparison(LogicOperator.And, new Field("a", "id", ""), ComparisonOperator.EqualsTo, new Field("b", "id", "")));
         Assert.Equal("SELECT \"x\" FROM \"a\" FULL OUTER JOIN \"b\" ON (\"a\".\"id\" = \"b\".\"id\")", s.Build());
+    }
+
+    // Functions per dialect (current time, time of day, 64-bit cast), a concatenated part in the select list, and
+    // values made from a column or a time text.
+    [Theory]
+    [InlineData("MSSQL", "SELECT (GETDATE()), (right(convert(varchar(20),[d],0),7)), (CAST([n] AS BIGINT)), [total] / 100 FROM [t] "
+        + "WHERE ([a] = [b]) AND ([g] = [h]) AND ([e] > '14:05:09')")]
+    [InlineData("SQLite", "SELECT (datetime('now', 'localtime')), (strftime('%H:%M:%S', [d])), (CAST([n] AS INTEGER)), [total] / 100 FROM [t] "
+        + "WHERE ([a] = [b]) AND ([g] = [h]) AND ([e] > Time('14:05:09'))")]
+    [InlineData("MSACCESS", "SELECT (Now()), (cstr(format([d],\"HH:MM:SS\"))), (CLng([n])), [total] / 100 FROM [t] "
+        + "WHERE ([a] = [b]) AND ([g] = [h]) AND ([e] > '14:05:09')")]
+    [InlineData("PostgreSQL", "SELECT (current_timestamp), (CAST(\"d\" AS TIME)), (CAST(\"n\" AS BIGINT)), \"total\" / 100 FROM \"t\" "
+        + "WHERE (\"a\" = \"b\") AND (\"g\" = \"h\") AND (\"e\" > TIME '14:05:09')")]
+    public void FunctionsAndValuesFromColumnsOrText(string provider, string expected)
+    {
+        Use(provider);
+        SelectStatement s = new SelectStatement().AddTable("t").AddFields(new TelreVio.Functions.DateTime.Now(),
+            new TelreVio.Functions.DateTime.TimePart(new Field("d")), new TelreVio.Functions.Convert.CLong(new Field("n")));
+        s.AddField(new Field("total").AddConcatExpression("/ 100"));
+        s.AddWhere("a", ComparisonOperator.EqualsTo, new Text(new Field("b")));
+        s.AddWhere("g", ComparisonOperator.EqualsTo, new Guid(new Field("h")));
+        s.AddWhere("e", ComparisonOperator.GreaterThan, new Time("14:05:09"));
+        Assert.Equal(expected, s.Build());
+    }
+
+    // A subquery as a table: in parentheses, and PostgreSQL keeps its literals' case.
+    [Fact]
+    public void SubqueryTable()
+    {
+        Use("PostgreSQL");
+        SelectStatement sub = new SelectStatement().AddField("id").AddTable("Users");
+        sub.AddWhere("Name", ComparisonOperator.EqualsTo, new Text("Ann"));
+        Assert.Equal("SELECT \"id\" FROM (SELECT \"id\" FROM \"users\" WHERE (\"Name\" = 'Ann')) AS \"S\"",
+            new SelectStatement().AddField("id").AddTable(new Table(sub, "S")).Build());
     }
 
     // PostgreSQL: date_part takes unit names, and date / time values are typed literals.

@@ -59,9 +59,8 @@ namespace TelreVio.Expressions
 
             foreach (BaseExpression expr in m_concatExpression)
             {
-                // Concatenated parts are appended directly with no separator in the declaration
-                // form, whereas ExpressionValue inserts a space.
-                result += expr.DeclareValue();
+                // Concatenated parts follow after a space, as in ExpressionValue.
+                result += " " + expr.DeclareValue();
             }
 
             return result;

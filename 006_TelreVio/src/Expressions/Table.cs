@@ -28,7 +28,10 @@ namespace TelreVio.Expressions
             // A wrapped Table renders itself, and this instance's alias is not applied.
             if (_expression is Table)
                 return ((Table)_expression).DeclareValue();
-            if (_expression is BaseExpression)
+            // A subquery is wrapped in parentheses, as in the reference form.
+            if (_expression is TelreVio.Statements.BaseStatement)
+                returnValue = "(" + ((BaseExpression)_expression).DeclareValue() + ")";
+            else if (_expression is BaseExpression)
                 returnValue = ((BaseExpression)_expression).DeclareValue();
             else
             {
@@ -60,8 +63,8 @@ namespace TelreVio.Expressions
             if (_expression is Table)
                 return ((Table)_expression).ExpressionValue();
 
-            // Expression references get parentheses here, while the declared form does not add
-            // them.
+            // Expression references get parentheses here, while the declared form adds them only
+            // around a subquery.
             if (_expression is BaseExpression)
                 return "(" + ((BaseExpression)_expression).ExpressionValue() + ")";
             else
@@ -113,8 +116,9 @@ namespace TelreVio.Expressions
 
         protected override string DeclareValuePostgreSQL()
         {
-            // Lowercases the whole text, including any subquery and alias.
-            return this.DeclareValueMSSQL().ToLower();
+            // Table names and their aliases are lowercased; a wrapped expression, such as a
+            // subquery, keeps its text and its alias.
+            return _expression is BaseExpression ? this.DeclareValueMSSQL() : this.DeclareValueMSSQL().ToLower();
         }
 
 
@@ -136,7 +140,7 @@ namespace TelreVio.Expressions
 
         protected override string ExpressionValuePostgreSQL()
         {
-            return this.ExpressionValueMSSQL().ToLower();
+            return _expression is BaseExpression ? this.ExpressionValueMSSQL() : this.ExpressionValueMSSQL().ToLower();
         }
     }
 }

@@ -85,7 +85,8 @@ namespace TelreVio.Provider
 
 		public override string SingleCharWildcardChar ()
 		{
-			return "_";
+			// Access matches one character with "?" rather than "_".
+			return "?";
 		}
 
 		/// <summary>
@@ -98,7 +99,7 @@ namespace TelreVio.Provider
 
 		public override string EscapedSingleCharWildcardChar ()
 		{
-			return "[_]";
+			return "[?]";
 		}
 
 		// Separator and Delimiter Overriding

@@ -86,7 +86,7 @@ namespace TelreVio.Provider
 
 		public override string SingleCharWildcardChar ()
 		{
-			return "?";
+			return "_";
 		}
 
 		/// <summary>
@@ -100,7 +100,7 @@ namespace TelreVio.Provider
 
 		public override string EscapedSingleCharWildcardChar ()
 		{
-			return "[?]";
+			return "[_]";
 		}
 
 		// Separator and Delimiter Overriding

@@ -23,13 +23,18 @@ namespace TelreVio.Statements
         /// <returns>The string representing the value returned by the statement</returns>
         public string Build(TelreVio.Provider.BaseProvider Provider)
         {
-            // Swaps the global provider for the duration of the build and then restores it. If
-            // ExpressionValue throws, the previous provider is not restored.
+            // Swaps the global provider for the duration of the build and then restores it, also
+            // when ExpressionValue throws.
             Provider.BaseProvider previousProvider = TelreVio.Settings.Provider;
             TelreVio.Settings.Provider = Provider;
-            string result = ExpressionValue();
-            TelreVio.Settings.Provider = previousProvider;
-            return result;
+            try
+            {
+                return ExpressionValue();
+            }
+            finally
+            {
+                TelreVio.Settings.Provider = previousProvider;
+            }
         }
 
     }

@@ -48,10 +48,9 @@ namespace TelreVio.Values
             else
             {
                 // Writes the date without a time part, for example 2020-01-05 becomes "2020/01/05"
-                // between the provider's date qualifiers. ToString uses the current culture, so
-                // the slash is the culture's date separator.
+                // between the provider's date qualifiers, whatever the current culture.
                 _expression = Settings.Provider.DateValueQualifier()
-                    + ((System.DateTime)_value).ToString("yyyy/MM/dd")
+                    + ((System.DateTime)_value).ToString("yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture)
                     + Settings.Provider.DateValueQualifier();
             }
             return _expression;
@@ -74,7 +73,7 @@ namespace TelreVio.Values
                 // becomes Datetime(qualifier 2020-01-05 qualifier).
                 _expression = "Datetime("
                     + Settings.Provider.DateValueQualifier() 
-                    + ((System.DateTime)_value).ToString("yyyy-MM-dd") 
+                    + ((System.DateTime)_value).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) 
                     + Settings.Provider.DateValueQualifier() 
                     + ")";
             }
@@ -97,7 +96,7 @@ namespace TelreVio.Values
                 // PostgreSQL takes a typed literal with dashes, e.g. DATE '2020-01-05'.
                 _expression = "DATE "
                     + Settings.Provider.DateValueQualifier() 
-                    + ((System.DateTime)_value).ToString("yyyy-MM-dd") 
+                    + ((System.DateTime)_value).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) 
                     + Settings.Provider.DateValueQualifier();
             }
             return _expression;

@@ -34,16 +34,20 @@ namespace TelreVio.Values
         protected override string DeclareValueMSSQL()
         {
             string _expression = "";
-            if (_value is TelreVio.Expressions.BaseExpression)
+            if (_value == null)
+            {
+                _expression = "NULL";
+            }
+            else if (_value is TelreVio.Expressions.BaseExpression)
             {
                 _expression = ((TelreVio.Expressions.BaseExpression)_value).ExpressionValue();
             }
             else
             {
                 // Uses a 24-hour time, for example 2020-01-05 13:04:09 becomes "2020/01/05
-                // 13:04:09" between the qualifiers. The slash depends on the current culture.
+                // 13:04:09" between the qualifiers, whatever the current culture.
                 _expression  = Settings.Provider.DateValueQualifier() 
-                    + ((System.DateTime)_value).ToString("yyyy/MM/dd HH:mm:ss") 
+                    + ((System.DateTime)_value).ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) 
                     + Settings.Provider.DateValueQualifier();
             }
             return _expression;
@@ -57,8 +61,7 @@ namespace TelreVio.Values
         {
             string _expression = "";
 
-            // A null value can only come from passing a null expression. It becomes NULL here, but
-            // the SQL Server and Access forms would throw when casting it.
+            // A null value can only come from passing a null expression. It becomes NULL.
             if (_value == null)
             {
                 _expression = "NULL";
@@ -73,7 +76,7 @@ namespace TelreVio.Values
                 // Datetime(qualifier 2020-01-05 13:04:09 qualifier).
                 _expression = "Datetime("
                     + Settings.Provider.DateValueQualifier() 
-                    + ((System.DateTime)_value).ToString("yyyy-MM-dd HH:mm:ss") 
+                    + ((System.DateTime)_value).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) 
                     + Settings.Provider.DateValueQualifier() 
                     + ")";
             }            
@@ -87,7 +90,7 @@ namespace TelreVio.Values
         /// <returns>Returns the declare of the expression</returns>
         protected override string DeclareValueMSACCESS()
         {
-            // Access uses the slash form built for SQL Server, which has no NULL handling.
+            // Access uses the slash form built for SQL Server.
             return this.DeclareValueMSSQL();
         }
 
@@ -112,7 +115,7 @@ namespace TelreVio.Values
                 // PostgreSQL takes a typed literal, e.g. TIMESTAMP '2020-01-05 13:04:09'.
                 _expression = "TIMESTAMP "
                     + Settings.Provider.DateValueQualifier()
-                    + ((System.DateTime)_value).ToString("yyyy-MM-dd HH:mm:ss")
+                    + ((System.DateTime)_value).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
                     + Settings.Provider.DateValueQualifier();
             }            
             return _expression;

@@ -51,9 +51,14 @@ namespace TelreVio.Values
 
             string val = "";
 
-            if (_value is TelreVio.Expressions.BaseExpression)
+            if (_value == null)
             {
-                val = ((TelreVio.Expressions.BaseExpression)_value).ExpressionValue();
+                return "NULL";
+            }
+            else if (_value is TelreVio.Expressions.BaseExpression)
+            {
+                // An expression, e.g. a column, is written as it is, not as a text literal.
+                return ((TelreVio.Expressions.BaseExpression)_value).ExpressionValue();
             }
             else
             {
@@ -61,7 +66,7 @@ namespace TelreVio.Values
             }
 
             // Wraps the text in the provider's string qualifier and doubles any qualifier inside
-            // it, so both Guids and expression output come out as quoted text.
+            // it, so a Guid comes out as quoted text.
             val = Settings.Provider.StringValueQualifier() + val.Replace(Settings.Provider.StringValueQualifier(), Settings.Provider.StringValueQualifier() + Settings.Provider.StringValueQualifier()) + Settings.Provider.StringValueQualifier();
             return val;
 
@@ -71,8 +76,7 @@ namespace TelreVio.Values
         {
             string val = "";
 
-            // Only this SQLite path renders a null as NULL; the other dialects go through
-            // DeclareValueMSSQL, which has no null check.
+            // A null (a null expression) renders as NULL, as in DeclareValueMSSQL.
             if (_value == null)
             {
                 val = "NULL";

@@ -16,7 +16,7 @@ namespace TelreVio.Values
         /// <summary>
         /// Text Wert für einen Text mit Wildcard Ausdrücken. Ebenfalls ersetzt er die * und ? im Text je nach SQL Syntax.
         /// <br />Wildcards für z.B.SQLite: '%' und '_' 
-        /// <br />Wildcards für z.B. MS-SQL: '*' und '?'
+        /// <br />Wildcards für z.B. MS Access: '*' und '?'
         /// </summary>
         /// <param name="value">Der Text Wert</param>
         public WildcardText(string value)
@@ -28,7 +28,7 @@ namespace TelreVio.Values
         /// <summary>
         /// Text Wert für einen Text mit Wildcard Ausdrücken. Ebenfalls ersetzt er die * und ? im Text je nach SQL Syntax.
         /// <br />Wildcards für z.B.SQLite: '%' und '_' 
-        /// <br />Wildcards für z.B. MS-SQL: '*' und '?'
+        /// <br />Wildcards für z.B. MS Access: '*' und '?'
         /// </summary>
         /// <param name="value">Expression</param>
         public WildcardText(TelreVio.Expressions.BaseExpression value)
@@ -45,7 +45,8 @@ namespace TelreVio.Values
 
             if (_value is TelreVio.Expressions.BaseExpression)
             {
-                val = ((TelreVio.Expressions.BaseExpression)_value).ExpressionValue();
+                // An expression, e.g. a column, is written as it is, not as a text literal.
+                return ((TelreVio.Expressions.BaseExpression)_value).ExpressionValue();
             }
             else
             {
@@ -157,7 +158,8 @@ namespace TelreVio.Values
 
             if (_value is TelreVio.Expressions.BaseExpression)
             {
-                val = ((TelreVio.Expressions.BaseExpression)_value).ExpressionValue();
+                // An expression, e.g. a column, is written as it is, not as a text literal.
+                return ((TelreVio.Expressions.BaseExpression)_value).ExpressionValue();
             }
             else
             {

@@ -11,8 +11,8 @@ namespace TelreVio.Values
     public class Time : BaseValue
     {
         /// <summary>
-        /// Holds a DateTime, a string or an expression; the render methods cast anything that is
-        /// not an expression to DateTime.
+        /// Holds a DateTime or an expression; the render methods cast anything that is not an
+        /// expression to DateTime.
         /// </summary>
         private object _value = null;
 
@@ -26,9 +26,8 @@ namespace TelreVio.Values
         /// <param name="value">Der Zeit Wert</param>
         public Time(string value)
         {
-            // A string is stored as it is, but the render methods cast it to DateTime, so this
-            // value fails when SQL is built.
-            _value = value;
+            // The string, e.g. "14:05:09", is parsed here, so a malformed time fails at construction.
+            _value = value == null ? null : (object)DateTime.Parse(value, System.Globalization.CultureInfo.InvariantCulture);
         }
 
         /// <summary>
@@ -81,8 +80,7 @@ namespace TelreVio.Values
         {
             string val = "";
 
-            // A null value renders as NULL in SQL Server and Access; the SQLite and PostgreSQL
-            // paths have no such check.
+            // A null value renders as NULL, as in the SQLite and PostgreSQL paths.
             if (_value == null)
             {
                 val = "NULL";
@@ -96,7 +94,7 @@ namespace TelreVio.Values
                 else
                 {
                     // HH is the 24-hour clock, e.g. 14:05:09 for five past two in the afternoon.
-                    val = Settings.Provider.DateValueQualifier() + ((DateTime)_value).ToString("HH:mm:ss") + Settings.Provider.DateValueQualifier();
+                    val = Settings.Provider.DateValueQualifier() + ((DateTime)_value).ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + Settings.Provider.DateValueQualifier();
                 }
             }
 
@@ -107,7 +105,11 @@ namespace TelreVio.Values
         {
             string val = "";
 
-            if (_value is TelreVio.Expressions.BaseExpression)
+            if (_value == null)
+            {
+                val = "NULL";
+            }
+            else if (_value is TelreVio.Expressions.BaseExpression)
             {
 
                 val = ((TelreVio.Expressions.BaseExpression)_value).ExpressionValue();
@@ -116,7 +118,7 @@ namespace TelreVio.Values
             {
                 // SQLite wraps the text in its Time() function, e.g. Time('14:05:09') if the
                 // qualifier is a single quote.
-                val = "Time(" + Settings.Provider.DateValueQualifier() + ((DateTime)_value).ToString("HH:mm:ss") + Settings.Provider.DateValueQualifier() + ")";
+                val = "Time(" + Settings.Provider.DateValueQualifier() + ((DateTime)_value).ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + Settings.Provider.DateValueQualifier() + ")";
             }
 
             return val;
@@ -131,7 +133,11 @@ namespace TelreVio.Values
         {
             string val = "";
 
-            if (_value is TelreVio.Expressions.BaseExpression)
+            if (_value == null)
+            {
+                val = "NULL";
+            }
+            else if (_value is TelreVio.Expressions.BaseExpression)
             {
 
                 val = ((TelreVio.Expressions.BaseExpression)_value).ExpressionValue();
@@ -139,7 +145,7 @@ namespace TelreVio.Values
             else
             {
                 // PostgreSQL takes a typed literal, e.g. TIME '14:05:09'.
-                val = "TIME " + Settings.Provider.DateValueQualifier() + ((DateTime)_value).ToString("HH:mm:ss") + Settings.Provider.DateValueQualifier();
+                val = "TIME " + Settings.Provider.DateValueQualifier() + ((DateTime)_value).ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + Settings.Provider.DateValueQualifier();
             }
 
             return val;

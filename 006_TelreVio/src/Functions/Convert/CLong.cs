@@ -1,8 +1,8 @@
 namespace TelreVio.Functions.Convert
 {
 	/// <summary>
-	/// Emits a 64-bit integer conversion. SQL Server casts to BIGINT, Access uses CLng, and SQLite
-	/// and PostgreSQL cast to INTEGER.
+	/// Emits a 64-bit integer conversion. SQL Server and PostgreSQL cast to BIGINT, Access uses CLng,
+	/// and SQLite casts to INTEGER (64-bit there).
 	/// </summary>
 	public class CLong : BaseFunction
 	{
@@ -30,7 +30,7 @@ namespace TelreVio.Functions.Convert
 		
 		protected override string DeclareValuePostgreSQL()
 		{
-			return string.Format("CAST({0} AS INTEGER)", ResolvedParams());
+			return string.Format("CAST({0} AS BIGINT)", ResolvedParams());
 		}
 		/// <summary>
 		/// The expression form reuses the declaration form for every engine.

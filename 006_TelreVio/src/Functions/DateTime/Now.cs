@@ -22,19 +22,18 @@ namespace TelreVio.Functions.DateTime
 
         protected override string DeclareValueMSSQL()
         {
-            // Shared with Access through DeclareValueMSACCESS.
-            return "Now()";
+            return "GETDATE()";
         }
 
         protected override string DeclareValueSQLite()
         {
-            // SQLite date('now') yields only the date, not the time.
-            return "date('now')";
+            // SQLite's datetime('now') is UTC; 'localtime' gives the local time, as the others do.
+            return "datetime('now', 'localtime')";
         }
 
         protected override string DeclareValueMSACCESS()
         {
-            return DeclareValueMSSQL();
+            return "Now()";
         }
 
         protected override string DeclareValuePostgreSQL()

@@ -12,9 +12,9 @@ namespace TelreVio.Functions.DateTime
 
 		protected override string DeclareValueMSSQL()
 		{
-			// Style 0 renders a string such as 'Jan  1 2024  1:05PM'. The last 7 characters keep
-			// the hour, minutes and AM/PM marker, but not the seconds.
-			return string.Format("right(convert(char(20),{0},0),7)", ResolvedParams());
+			// Style 0 renders a string such as 'Jan  1 2024  1:05PM' (varchar: no trailing blanks).
+			// The last 7 characters keep the hour, minutes and AM/PM marker, but not the seconds.
+			return string.Format("right(convert(varchar(20),{0},0),7)", ResolvedParams());
 		}
 
 		protected override string DeclareValueSQLite()
