@@ -26,7 +26,7 @@ namespace dorvitec
 
         public static void GetZippedMemoryStream(string psBaseDir, Stream poStream, ZipOutputStream poZOStream, string psSearchPattern = "*.*", UseZip64 peUseZip64 = UseZip64.On)
         {
-            SharpZip._AddFiles2OutputStream(psBaseDir, poStream, "*.*", true, "", "", "", poZOStream, false, UseZip64.On, false);
+            SharpZip._AddFiles2OutputStream(psBaseDir, poStream, psSearchPattern, true, "", "", "", poZOStream, false, peUseZip64, false);
         }
 
         private static void _AddFiles2OutputStream(string psBaseDir, Stream poInputStream, string psSearchPattern = "*.*", bool pbIncludeSubDirs = true, string psOutputPassword = "", string psZipFilename = "", string psZipFilePassword = "", ZipOutputStream poZOStream = null, bool pbIsStreamOwner = true, UseZip64 peUseZip64 = UseZip64.On, bool pbIncludeBaseDir = false)
@@ -406,12 +406,11 @@ namespace dorvitec
 
             if (File.Exists(psFQZipFilename))
             {
-                // The UseZip64 argument is not forwarded, so LoadFile's default of On applies.
-                loZip = LoadFile(psFQZipFilename, psPassword);
+                loZip = LoadFile(psFQZipFilename, psPassword, peUseZip64);
             }
             else if (!File.Exists(psFQZipFilename) && CreateFile(psFQZipFilename, false, psPassword))
             {
-                loZip = LoadFile(psFQZipFilename, psPassword);
+                loZip = LoadFile(psFQZipFilename, psPassword, peUseZip64);
             }
 
             return loZip;

@@ -37,6 +37,14 @@ public class SharpZipTests : IDisposable
             Assert.Equal("sub/b.txt", SharpZip.GetFolderEntries(zip, "sub/").Single().Name);
         }
         Assert.Equal("sub/b.txt", SharpZip.FindEntryAndReturnPath(P("z.zip"), "B.TXT"));
+
+        // Only the files of the search pattern, and no Zip64 header (version needed 45) when it is Off.
+        File.WriteAllText(P("src/c.log"), "gamma");
+        using (FileStream fs = File.Create(P("t.zip")))
+            SharpZip.GetZippedMemoryStream(P("src"), fs, null, "*.txt", UseZip64.Off);
+        using (ZipFile zip = SharpZip.LoadFile(P("t.zip")))
+            Assert.Equal(new[] { "a.txt", "sub/b.txt" }, zip.Cast<ZipEntry>().Select(e => e.Name).OrderBy(n => n));
+        Assert.Equal(20, File.ReadAllBytes(P("t.zip"))[4]);
     }
 
     // ExtractEntryMemoryStream hands back a stream that can still be read.
