@@ -144,7 +144,7 @@ Public Class SystemConfigDialog
     End Sub
 
     Private Sub lbxistenerPrefix_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles lbListenerPrefix.SelectedIndexChanged
-        Me.btnRemoveListenerPrefix.Enabled = True
+        Me.btnRemoveListenerPrefix.Enabled = (Me.lbListenerPrefix.SelectedIndex >= 0)
     End Sub
 
     Private Sub btnRemoveListenerPrefix_Click(sender As Object, e As EventArgs) Handles btnRemoveListenerPrefix.Click

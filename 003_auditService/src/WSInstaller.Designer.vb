@@ -5,12 +5,13 @@ Imports System.ServiceProcess
     Inherits Configuration.Install.Installer
 
     Public Sub New()
-        Dim oSC As New ServiceController("dorvitecAuditService")
-        Try
-            oSC.Stop()
-        Catch ex As Exception
+        Using oSC As New ServiceController("dorvitecAuditService")
+            Try
+                oSC.Stop()
+            Catch ex As Exception
 
-        End Try
+            End Try
+        End Using
 
         Dim spi As New ServiceProcessInstaller
         spi.Account = System.ServiceProcess.ServiceAccount.LocalSystem

@@ -82,15 +82,15 @@ Friend NotInheritable Class clsMain
         End If
 
         If InstallMe Then
-            With New System.ServiceProcess.ServiceController(psServiceName)
+            Using loSC As New System.ServiceProcess.ServiceController(psServiceName)
                 Try
-                    .Start()
+                    loSC.Start()
                 Catch ex As Exception
                     moLogger.Error(ex, ex.Message)
                     MessageBox.Show("[3] " & ex.Message, clsSharedServiceConstants.INSTALLER_MSG_TITLE, windows.forms.MessageBoxButtons.OK, windows.forms.MessageBoxIcon.Error)
                     InstallMe = False
                 End Try
-            End With
+            End Using
         End If
 
         If InstallMe Then
