@@ -165,7 +165,7 @@ Public Class MSSQLDataHandler(Of T As Record)
                     Next
                 End With
             Finally
-                If Not oTemplate Is Nothing Then DirectCast(oTemplate, IDisposable).Dispose()
+                If Not oTemplate Is Nothing Then oTemplate.Dispose()
             End Try
         End If
         Return nrDeleted
@@ -258,8 +258,8 @@ Public Class MSSQLDataHandler(Of T As Record)
                                 ElseIf oColumnName.ToUpper = "PASSWORT" Then
                                     .Parameters("@" & oColumnName).Value = GetHash(oField.GetValue(oInstance))
                                 Else
-                                    Dim oEncryped As Encrypted = oField.GetCustomAttribute(GetType(Encrypted))
-                                    If oEncryped Is Nothing OrElse Not oEncryped.Encrypted Then
+                                    Dim oEncrypted As Encrypted = oField.GetCustomAttribute(GetType(Encrypted))
+                                    If oEncrypted Is Nothing OrElse Not oEncrypted.Encrypted Then
                                         .Parameters("@" & oColumnName).Value = oField.GetValue(oInstance)
                                     Else
                                         .Parameters("@" & oColumnName).Value = CryptoHandler.encryptTripleDES(oField.GetValue(oInstance))
@@ -270,8 +270,8 @@ Public Class MSSQLDataHandler(Of T As Record)
                                     If oField.GetValue(oInstance) Is Nothing AndAlso .Parameters.Contains("@" & oColumnName) Then
                                         .Parameters("@" & oColumnName).Value = DBNull.Value
                                     Else
-                                        Dim oEncryped As Encrypted = oField.GetCustomAttribute(GetType(Encrypted))
-                                        If oEncryped Is Nothing OrElse Not oEncryped.Encrypted Then
+                                        Dim oEncrypted As Encrypted = oField.GetCustomAttribute(GetType(Encrypted))
+                                        If oEncrypted Is Nothing OrElse Not oEncrypted.Encrypted Then
                                             Dim oRoCA As ReadOnlyCA = oField.GetCustomAttribute(GetType(ReadOnlyCA))
                                             If oRoCA Is Nothing OrElse Not oRoCA.ReadOnlyCA Then
                                                 .Parameters("@" & oColumnName).Value = oField.GetValue(oInstance)
@@ -295,7 +295,7 @@ Public Class MSSQLDataHandler(Of T As Record)
             moLogger.Error(ex.Message)
             Throw
         Finally
-            If oTemplate IsNot Nothing Then DirectCast(oTemplate, IDisposable).Dispose()
+            If oTemplate IsNot Nothing Then oTemplate.Dispose()
         End Try
         Return nrUpdated
     End Function
@@ -403,8 +403,8 @@ Public Class MSSQLDataHandler(Of T As Record)
                                 If oColumnName.ToUpper = "PASSWORT" Then
                                     .Parameters("@" & oColumnName).Value = GetHash(oField.GetValue(oInstance))
                                 Else
-                                    Dim oEncryped As Encrypted = oField.GetCustomAttribute(GetType(Encrypted))
-                                    If oEncryped Is Nothing OrElse Not oEncryped.Encrypted Then
+                                    Dim oEncrypted As Encrypted = oField.GetCustomAttribute(GetType(Encrypted))
+                                    If oEncrypted Is Nothing OrElse Not oEncrypted.Encrypted Then
                                         .Parameters("@" & oColumnName).Value = oField.GetValue(oInstance)
                                     Else
                                         .Parameters("@" & oColumnName).Value = CryptoHandler.encryptTripleDES(oField.GetValue(oInstance))
@@ -421,7 +421,7 @@ Public Class MSSQLDataHandler(Of T As Record)
         Catch ex As Exception
             Throw
         Finally
-            If oTemplate IsNot Nothing Then DirectCast(oTemplate, IDisposable).Dispose()
+            If oTemplate IsNot Nothing Then oTemplate.Dispose()
         End Try
         Return nrInserted
     End Function
@@ -484,8 +484,8 @@ Public Class MSSQLDataHandler(Of T As Record)
                                 oField.SetValue(oObject, oValue)
                             Else
                                 'wenn verschlüsselt, dann entschlüsseln
-                                Dim oEncryped As Encrypted = oField.GetCustomAttribute(GetType(Encrypted))
-                                If oEncryped Is Nothing OrElse Not oEncryped.Encrypted Then
+                                Dim oEncrypted As Encrypted = oField.GetCustomAttribute(GetType(Encrypted))
+                                If oEncrypted Is Nothing OrElse Not oEncrypted.Encrypted Then
                                     oField.SetValue(oObject, oValue)
                                 Else
                                     oField.SetValue(oObject, CryptoHandler.decryptTripleDES(oValue))
@@ -504,7 +504,7 @@ Public Class MSSQLDataHandler(Of T As Record)
         Catch ex As Exception
             Throw
         Finally
-            If Not oCMD Is Nothing Then DirectCast(oCMD, IDisposable).Dispose()
+            If Not oCMD Is Nothing Then oCMD.Dispose()
         End Try
 
         Return oObjects
