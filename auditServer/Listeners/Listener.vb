@@ -11,7 +11,7 @@ Public Class Listener
 
     Public Delegate Sub OnRequestMethod(poContext As HttpListenerContext)
 
-    Private mmRequestImplementation As OnRequestMethod
+    Private moResponseImplementation As OnRequestMethod
 
     Public Prefixes() As String
 
@@ -38,14 +38,14 @@ Public Class Listener
             Throw New ArgumentException("Keine Response-Methode angegeben!")
         End If
 
-        mmRequestImplementation = poResponseImplementation
+        moResponseImplementation = poResponseImplementation
 
         moLogger.Trace("New.EXIT")
     End Sub
 
     Public Sub ResponseCallback(poContext As Object)
         ' QueueUserWorkItem passes the context as Object.
-        mmRequestImplementation.Invoke(DirectCast(poContext, HttpListenerContext))
+        moResponseImplementation.Invoke(DirectCast(poContext, HttpListenerContext))
 
     End Sub
 
