@@ -180,8 +180,7 @@ Namespace Servers
 		Public Sub New(ByVal psConnectionstring As String, ParamArray psPrefixes() As String)
 
 			moListener = New Listener(AddressOf CreateResponse, psPrefixes)
-			Dim sPräfixes As String = Join(psPrefixes, ", ")
-			moLogger.Debug("Listener: " & sPräfixes)
+			moLogger.Debug("Listener: " & Join(psPrefixes, ", "))
 
 			'Common service responses
 			RegisterInterchanger(New Interchangers.Net.Complex.CheckServerAvailability)
