@@ -41,7 +41,7 @@ namespace TelreVio.Clauses
         /// Appends another ON condition. Its own LogicOperator decides whether it is joined with
         /// AND or OR.
         /// </summary>
-        public Comparison AddCompaisonClause(Comparison clause)
+        public Comparison AddComparisonClause(Comparison clause)
         {
             this._comparisonClauses.Add(clause);
 
