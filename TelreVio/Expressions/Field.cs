@@ -5,7 +5,7 @@ namespace TelreVio.Expressions
     /// </summary>
     public class Field : BaseExpression
     {
-        private Table _tablename;
+        private Table _table;
         private object _expression;
         private string _alias;
 
@@ -14,8 +14,8 @@ namespace TelreVio.Expressions
         ///</summary>
         public Table Table
         {
-            get { return _tablename; }
-            set { _tablename = value; }
+            get { return _table; }
+            set { _table = value; }
         }
 
         /// <summary>
@@ -55,7 +55,7 @@ namespace TelreVio.Expressions
         /// <param name="alias">The field alias</param>
         public Field(string field, string alias)
         {
-            _tablename = null;
+            _table = null;
             _expression = Settings.Provider.CleanFieldName(field);
             _alias = alias;
         }
@@ -68,7 +68,7 @@ namespace TelreVio.Expressions
         /// <param name="alias">The alias of the field</param>
         public Field(string table, string field, string alias)
         {
-            _tablename = new Table(table);
+            _table = new Table(table);
             _expression = Settings.Provider.CleanFieldName(field);
             // Only this constructor and the expression-with-alias one clean the alias. The
             // field-with-alias constructor stores the alias as given.
@@ -94,7 +94,7 @@ namespace TelreVio.Expressions
         /// <param name="alias">The field alias</param>
         public Field(BaseExpression expression, string alias)
         {
-            _tablename = null;
+            _table = null;
             _expression = expression;
             _alias = Settings.Provider.CleanFieldName(alias);
         }
@@ -124,9 +124,9 @@ namespace TelreVio.Expressions
             {
                 // Only plain names reach this point. The table prefix is written only when a table
                 // was set, for example table T and field f give T + delimiter + qualified f.
-                if (this._tablename != null)
+                if (this._table != null)
                 {
-                    buildedExpression = this._tablename.ExpressionValue() + Settings.Provider.ObjectDelimiter();
+                    buildedExpression = this._table.ExpressionValue() + Settings.Provider.ObjectDelimiter();
                 }
                 // Calls ToString on the stored object, so a null name from the constructor throws
                 // NullReferenceException here.
@@ -158,9 +158,9 @@ namespace TelreVio.Expressions
             else if (_expression is BaseExpression)
                 return "(" + ((BaseExpression)_expression).ExpressionValue() + ")";
 
-            if (this._tablename != null)
+            if (this._table != null)
             {
-                buildedExpression = this._tablename.ExpressionValue() + Settings.Provider.ObjectDelimiter();
+                buildedExpression = this._table.ExpressionValue() + Settings.Provider.ObjectDelimiter();
             }
             buildedExpression += Settings.Provider.FieldStartQualifier() + this._expression.ToString() + Settings.Provider.FieldEndQualifier();
             return buildedExpression;
