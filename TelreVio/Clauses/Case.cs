@@ -42,9 +42,9 @@ namespace TelreVio.Clauses
         /// <summary>
         /// Only one ELSE is kept, so a second call replaces the first.
         /// </summary>
-        public Case AddElse(BaseExpression thenExpression)
+        public Case AddElse(BaseExpression elseExpression)
         {
-            this._elseExpression = thenExpression;
+            this._elseExpression = elseExpression;
             return this;
         }
 
