@@ -15,7 +15,7 @@ namespace TelreVio.Clauses
         #endregion
 
         #region Create
-        public OrderBy(Field @field)
+        public OrderBy(Field field)
         {
             this.FieldName = field;
             // Ascending is the default when no order is given.
