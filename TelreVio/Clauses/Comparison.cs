@@ -87,10 +87,8 @@ namespace TelreVio.Clauses
         /// </summary>
         protected override string ValueMSSQL()
         {
-            string clause = "";
-            clause = CreateComparisonClause(this.m_expr1, this.m_ComparisonOperator, this.m_expr2);
+            string clause = CreateComparisonClause(this.m_expr1, this.m_ComparisonOperator, this.m_expr2);
 
-            int index = 0;
             foreach (Comparison subClause in this.SubClauses)
             {
                 // The logic operator is emitted even for the first sub-clause, because it joins
@@ -107,7 +105,6 @@ namespace TelreVio.Clauses
                 }
 
                 clause += "(" + subClause.Value() + ")";
-                index++;
             }
 
             return clause;
