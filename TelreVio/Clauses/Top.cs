@@ -31,8 +31,7 @@ namespace TelreVio.Clauses
         #region value
         protected override string ValueMSSQL()
         {
-            string result = "";
-            result += "TOP " + this.Quantity;
+            string result = "TOP " + this.Quantity;
 
             if (this.Unit == TopUnitType.Percent)
             {
@@ -53,16 +52,12 @@ namespace TelreVio.Clauses
         /// </summary>
         protected override string ValueSQLite()
         {
-            string result = "";
-            result += "LIMIT " + this.Quantity;
-            return result;
+            return "LIMIT " + this.Quantity;
         }
 
         protected override string ValuePostgreSQL()
         {
-            string result = "";
-            result += "LIMIT " + this.Quantity;
-            return result;
+            return "LIMIT " + this.Quantity;
         }
         #endregion
     }

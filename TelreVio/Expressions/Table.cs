@@ -100,8 +100,7 @@ namespace TelreVio.Expressions
 
         protected override string DeclareValueMSSQL()
         {
-            string table = GetResolvedDeclareValue();
-            return table;
+            return GetResolvedDeclareValue();
         }
 
         protected override string DeclareValueSQLite()
@@ -124,8 +123,7 @@ namespace TelreVio.Expressions
 
         protected override string ExpressionValueMSSQL()
         {
-            string table = GetResolvedExpressionValue();
-            return table;
+            return GetResolvedExpressionValue();
         }
 
         protected override string ExpressionValueSQLite()

@@ -194,8 +194,7 @@ namespace TelreVio.Statements
         /// <returns></returns>
         public SelectStatement AddJoin(JoinType join, Table toTable, Comparison compareClause)
         {
-            Join tmpJoin = new Join(join, toTable, compareClause);
-            this._joinClauses.Add(tmpJoin);
+            this._joinClauses.Add(new Join(join, toTable, compareClause));
             return this;
         }
 
@@ -259,8 +258,7 @@ namespace TelreVio.Statements
         /// <param name="order">sorting type</param>
         public SelectStatement AddOrderBy(Field field, SortingType order)
         {
-            OrderBy clause = new OrderBy(field, order);
-            this._orderByClauses.Add(clause);
+            this._orderByClauses.Add(new OrderBy(field, order));
             return this;
         }
 
