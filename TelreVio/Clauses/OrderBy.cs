@@ -10,21 +10,21 @@ namespace TelreVio.Clauses
     public class OrderBy : BaseClause
     {
         #region Props
-        private Field FieldName;
+        private Field Field;
         private SortingType SortOrder;
         #endregion
 
         #region Create
         public OrderBy(Field field)
         {
-            this.FieldName = field;
+            this.Field = field;
             // Ascending is the default when no order is given.
             this.SortOrder = SortingType.Ascending;
         }
 
         public OrderBy(Field field, SortingType order)
         {
-            this.FieldName = field;
+            this.Field = field;
             this.SortOrder = order;
         }
         #endregion
@@ -37,11 +37,11 @@ namespace TelreVio.Clauses
             switch (SortOrder)
             {
                 case SortingType.Ascending:
-                    result = this.FieldName.ExpressionValue() + " ASC";
+                    result = this.Field.ExpressionValue() + " ASC";
                     break;
 
                 case SortingType.Descending:
-                    result = this.FieldName.ExpressionValue() + " DESC";
+                    result = this.Field.ExpressionValue() + " DESC";
                     break;
             }
 
@@ -59,11 +59,11 @@ namespace TelreVio.Clauses
             switch (SortOrder)
             {
                 case SortingType.Ascending:
-                    result = this.FieldName.ExpressionValue() + " ASC";
+                    result = this.Field.ExpressionValue() + " ASC";
                     break;
 
                 case SortingType.Descending:
-                    result = this.FieldName.ExpressionValue() + " DESC";
+                    result = this.Field.ExpressionValue() + " DESC";
                     break;
             }
 
