@@ -62,7 +62,7 @@ namespace dorvitec
                 if (poInputStream.GetType() == typeof(FileStream))
                 {
                     poZOStream.Finish();
-                    ((Stream)poZOStream).Close();
+                    poZOStream.Close();
                 }
             }
         }
