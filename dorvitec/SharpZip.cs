@@ -606,10 +606,8 @@ namespace dorvitec
 
         public static string ExtractEntryString(ZipFile poZip, string psFQFilename)
         {
-            System.Text.Encoding loEncoding = System.Text.Encoding.UTF8;
-
             // Bytes are decoded as UTF-8; a byte order mark at the start is kept as a character.
-            return loEncoding.GetString(ExtractEntryBytes(poZip, psFQFilename));
+            return Encoding.UTF8.GetString(ExtractEntryBytes(poZip, psFQFilename));
         }
 
         public static StreamReader ExtractEntryStream(ZipFile poZip, string psFQFilename)
