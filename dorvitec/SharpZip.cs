@@ -420,8 +420,6 @@ namespace dorvitec
         {
             bool lbRet = false;
 
-            lbRet = false;
-
             foreach (ZipEntry entry in poZip)
             {
                 if ((entry.IsDirectory == true)
@@ -476,9 +474,7 @@ namespace dorvitec
 
         public static List<ZipEntry> GetFolderEntries(ZipFile poZip, string psFolderPath)
         {
-            List<ZipEntry> loFiles = null;
-
-            loFiles = new List<ZipEntry>();
+            List<ZipEntry> loFiles = new List<ZipEntry>();
 
             foreach (ZipEntry entry in poZip)
             {
@@ -614,8 +610,6 @@ namespace dorvitec
         {
             StreamReader loSR = null;
 
-            loSR = null;
-
             if (SharpZip.EntryExists(poZip, psFQFilename))
             {
                 ZipEntry loEntry = GetEntry(poZip, psFQFilename);
@@ -655,8 +649,6 @@ namespace dorvitec
         public static byte[] ExtractEntryBytes(ZipFile poZip, string psFQFilename)
         {
             byte[] lbyteContent = null;
-
-            lbyteContent = null;
 
             if (SharpZip.EntryExists(poZip, psFQFilename))
             {
