@@ -283,21 +283,21 @@ namespace dorvitec
             return path.Remove(0, baseFolder.Length);
         }
 
-        private static string FixFileNamePraefix(string psFfileName)
+        private static string FixFileNamePraefix(string psFileName)
         {
             // Only one leading "." and then one leading "\" are removed, in that order, so
             // ".\a.txt" becomes "a.txt".
-            if (psFfileName.StartsWith("."))
+            if (psFileName.StartsWith("."))
             {
-                psFfileName = psFfileName.Remove(0, 1);
+                psFileName = psFileName.Remove(0, 1);
             }
 
-            if (psFfileName.StartsWith("\\"))
+            if (psFileName.StartsWith("\\"))
             {
-                psFfileName = psFfileName.Remove(0, 1);
+                psFileName = psFileName.Remove(0, 1);
             }
 
-            return psFfileName;
+            return psFileName;
         }
 
         public static string FindEntryAndReturnPath(string psFQZipFile, string psEntryName)
