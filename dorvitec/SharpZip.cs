@@ -29,7 +29,7 @@ namespace dorvitec
             SharpZip._AddFiles2OutputStream(psBaseDir, poStream, psSearchPattern, true, "", "", "", poZOStream, false, peUseZip64, false);
         }
 
-        private static void _AddFiles2OutputStream(string psBaseDir, Stream poInputStream, string psSearchPattern = "*.*", bool pbIncludeSubDirs = true, string psOutputPassword = "", string psZipFilename = "", string psZipFilePassword = "", ZipOutputStream poZOStream = null, bool pbIsStreamOwner = true, UseZip64 peUseZip64 = UseZip64.On, bool pbIncludeBaseDir = false)
+        private static void _AddFiles2OutputStream(string psBaseDir, Stream poOutputStream, string psSearchPattern = "*.*", bool pbIncludeSubDirs = true, string psOutputPassword = "", string psZipFilename = "", string psZipFilePassword = "", ZipOutputStream poZOStream = null, bool pbIsStreamOwner = true, UseZip64 peUseZip64 = UseZip64.On, bool pbIncludeBaseDir = false)
         {
             ZipInputStream zis = null;
 
@@ -48,7 +48,7 @@ namespace dorvitec
 
             if (poZOStream == null)
             {
-                poZOStream = SharpZip.CreateOutputStream(poInputStream, psOutputPassword, pbIsStreamOwner, peUseZip64);
+                poZOStream = SharpZip.CreateOutputStream(poOutputStream, psOutputPassword, pbIsStreamOwner, peUseZip64);
             }
 
             // The using block disposes the zip stream even when it was passed in by the caller, so
@@ -59,7 +59,7 @@ namespace dorvitec
 
                 // Only a FileStream target is finished and closed here; for other streams, such as
                 // a MemoryStream, the caller keeps the stream open to read the archive back.
-                if (poInputStream.GetType() == typeof(FileStream))
+                if (poOutputStream.GetType() == typeof(FileStream))
                 {
                     poZOStream.Finish();
                     poZOStream.Close();
