@@ -656,13 +656,13 @@ namespace dorvitec
 
                 if (loEntry != null)
                 {
-                    using (Stream loMemstmIn = poZip.GetInputStream(loEntry))
+                    using (Stream loEntryStream = poZip.GetInputStream(loEntry))
                     {
                         byte[] loBytes = new byte[4096];
 
                         using (MemoryStream loMemstm = new MemoryStream())
                         {
-                            StreamUtils.Copy(loMemstmIn, loMemstm, loBytes);
+                            StreamUtils.Copy(loEntryStream, loMemstm, loBytes);
 
                             // ToArray copies the contents before the MemoryStream is disposed at
                             // the end of the using block.
