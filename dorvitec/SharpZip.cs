@@ -524,10 +524,10 @@ namespace dorvitec
             nextEntry.DateTime = DateTime.Now;
             nextEntry.Size = ms.Length;
 
-            CustomStaticDataSource _StaticDataSource = new CustomStaticDataSource();
-            _StaticDataSource.SetStream(ms);
+            CustomStaticDataSource dataSource = new CustomStaticDataSource();
+            dataSource.SetStream(ms);
 
-            poZipFile.Add(_StaticDataSource, nextEntry);
+            poZipFile.Add(dataSource, nextEntry);
 
             poZipFile.CommitUpdate();
 
