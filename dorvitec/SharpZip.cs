@@ -1,5 +1,6 @@
 using ICSharpCode.SharpZipLib.Core;
 using ICSharpCode.SharpZipLib.Zip;
+using ICSharpCode.SharpZipLib.Zip.Compression;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -14,7 +15,7 @@ namespace dorvitec
             ZipOutputStream o = new ZipOutputStream(poStream);
 
             // Level 9 is the strongest compression SharpZipLib offers, trading speed for size.
-            o.SetLevel(9);
+            o.SetLevel(Deflater.BEST_COMPRESSION);
             // An empty password still sets the property; entries are encrypted only when the
             // password is non-empty.
             o.Password = psPassword;
