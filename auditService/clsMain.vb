@@ -127,21 +127,21 @@ Friend NotInheritable Class clsMain
     ''' </summary>
     Public Shared Sub Main()
         moLogger.Trace("Main.ENTER")
-        Dim moServiceController As ServiceController() = ServiceController.GetServices
-        Dim mbInstalled As Boolean = False
-        Dim mbStartProcess As Boolean = False
+        Dim loServiceControllers As ServiceController() = ServiceController.GetServices
+        Dim lbInstalled As Boolean = False
+        Dim lbStartProcess As Boolean = False
 
         ' The match is on the exact, case-sensitive service name.
-        For Each sc As ServiceController In moServiceController
+        For Each sc As ServiceController In loServiceControllers
             If sc.ServiceName.Equals("dorvitecAuditService") Then
-                mbInstalled = True
+                lbInstalled = True
                 moLogger.Info("ServiceStatus: {0}", sc.Status.ToString)
                 ' Only StartPending is taken as a start by the service manager. Any other status,
                 ' including Running, leads to the desktop menu.
                 If Not (sc.Status = ServiceControllerStatus.StartPending) Then
                     Exit For
                 Else
-                    mbStartProcess = True
+                    lbStartProcess = True
                     Exit For
                 End If
             End If
@@ -151,9 +151,9 @@ Friend NotInheritable Class clsMain
         ' since the service path has no window for a message box.
         Dim oEvtLog As New EventLog("Application", System.Environment.MachineName, "dorvitecAuditService")
 
-        If Not mbStartProcess Then
+        If Not lbStartProcess Then
             Try
-                If mbInstalled Then
+                If lbInstalled Then
                     If MessageBox.Show("Den dorvitec auditService deinstallieren?", clsSharedServiceConstants.INSTALLER_MSG_TITLE, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
                         If UnInstallMe() Then
                             MessageBox.Show("Der dorvitec auditService wurde erfolgreich gestoppt und deinstalliert.", clsSharedServiceConstants.INSTALLER_MSG_TITLE, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
@@ -195,10 +195,10 @@ Friend NotInheritable Class clsMain
             End Try
 
             If Not bInitError Then
-                Dim SERVICES_TO_RUN As Object = New ServiceBase() {New auditService()}
+                Dim loServicesToRun As Object = New ServiceBase() {New auditService()}
                 moLogger.Info("SCM: Der Dienst wurde gestartet.")
                 ' Run blocks until the service stops, so the next line logs the stop.
-                ServiceBase.Run(SERVICES_TO_RUN)
+                ServiceBase.Run(loServicesToRun)
                 moLogger.Info("SCM: Der Dienst wurde gestoppt.")
             End If
         End If
