@@ -217,7 +217,7 @@ Public Class auditService
 		loAppRoot = My.Computer.Registry.LocalMachine.CreateSubKey("Software\VB and VBA Program Settings\7624C35B-0ED3-44C0-8811-0EE653E40FDC\")
 
 		' SystemConfig.xml is looked up in the folder of the running executable.
-		Dim lsProgramName As String = System.Windows.Forms.Application.StartupPath
+		Dim lsProgramFolder As String = System.Windows.Forms.Application.StartupPath
 		Dim lsFileName As String = "SystemConfig.xml"
 
 		' A missing value is read as "0". Only the exact string "1" triggers applying the licence.
@@ -231,9 +231,9 @@ Public Class auditService
 
 		Try
 			'Systemconfig laden
-			Dim loSystemSettings As SystemSettings = LoadSystemConfig(System.IO.Path.Combine(lsProgramName, lsFileName), checkScope.SCMSCOPE)
+			Dim loSystemSettings As SystemSettings = LoadSystemConfig(System.IO.Path.Combine(lsProgramFolder, lsFileName), checkScope.SCMSCOPE)
 
-			Dim lsDatasource As String = Connectionstring(loSystemSettings)
+			Dim lsConnectionstring As String = Connectionstring(loSystemSettings)
 
 			Dim lsProgramData As String = loSystemSettings.DataFolder
 			' A trailing backslash is removed before environment variables are expanded.
@@ -247,7 +247,7 @@ Public Class auditService
 				loListeners.Add(loItem.Prefix)
 			Next
 			lsProgramData = Environment.ExpandEnvironmentVariables(lsProgramData)
-			moAuditserver = New auditSrv(lsProgramData, lsDatasource, loListeners.ToArray, loSystemSettings.Performancefactor)
+			moAuditserver = New auditSrv(lsProgramData, lsConnectionstring, loListeners.ToArray, loSystemSettings.Performancefactor)
 
 			ConfigSettings.ActivateMethodTrace = loSystemSettings.ActivateMethodTrace
 			moLogger.Debug("OnStart: ActivateMethodTrace = {0}", ConfigSettings.ActivateMethodTrace.ToString)
@@ -262,7 +262,7 @@ Public Class auditService
 			' A failed connection does not abort the start. The listeners still start, and only
 			' the licence and version steps are skipped.
 			Try
-				Using loConnection As New SqlConnection(lsDatasource)
+				Using loConnection As New SqlConnection(lsConnectionstring)
 					loConnection.Open()
 					moLogger.Debug("OnStart: Datenbank verbunden")
 				End Using
@@ -272,7 +272,7 @@ Public Class auditService
 
 				Dim lsMsg As String = "[SVC] " & ex.Message _
 									& vbCrLf & "MSSQLServer: " & loSystemSettings.DataSource _
-									& vbCrLf & "ConnectionString: " & ReplacePasswordInConnectionstring(lsDatasource, _msPassword)
+									& vbCrLf & "ConnectionString: " & ReplacePasswordInConnectionstring(lsConnectionstring, _msPassword)
 
 				' With integrated security, the connection uses the service account's Windows
 				' identity. The message points to that account.
