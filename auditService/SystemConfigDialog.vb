@@ -143,7 +143,7 @@ Public Class SystemConfigDialog
         SetSecurityControlStates()
     End Sub
 
-    Private Sub lbxistenerPrefix_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles lbListenerPrefix.SelectedIndexChanged
+    Private Sub lbListenerPrefix_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles lbListenerPrefix.SelectedIndexChanged
         Me.btnRemoveListenerPrefix.Enabled = (Me.lbListenerPrefix.SelectedIndex >= 0)
     End Sub
 
@@ -342,7 +342,7 @@ Public Class SystemConfigDialog
         End With
     End Sub
 
-    Private Sub txtServerFolder_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) _
+    Private Sub txtDataFolder_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) _
     Handles txtDataFolder.TextChanged
         moSystemSettings.DataFolder = Me.txtDataFolder.Text
         mbSettingsChanged = True
