@@ -16,15 +16,15 @@ Imports System.ServiceProcess
         Dim spi As New ServiceProcessInstaller
         spi.Account = System.ServiceProcess.ServiceAccount.LocalSystem
 
-        Dim sWSInstaller As New ServiceInstaller()
-        sWSInstaller.Description = "Dienst zum Ausführen des dorvitec auditServers."
-        sWSInstaller.DisplayName = "dorvitec auditService"
-        sWSInstaller.ServiceName = "dorvitecAuditService"
-        sWSInstaller.StartType = ServiceProcess.ServiceStartMode.Automatic
-        sWSInstaller.DelayedAutoStart = True
+        Dim oServiceInstaller As New ServiceInstaller()
+        oServiceInstaller.Description = "Dienst zum Ausführen des dorvitec auditServers."
+        oServiceInstaller.DisplayName = "dorvitec auditService"
+        oServiceInstaller.ServiceName = "dorvitecAuditService"
+        oServiceInstaller.StartType = ServiceProcess.ServiceStartMode.Automatic
+        oServiceInstaller.DelayedAutoStart = True
 
         Installers.Add(spi)
-        Installers.Add(sWSInstaller)
+        Installers.Add(oServiceInstaller)
 	End Sub
 
     'Diese Methode ist für die Designer-Unterstützung erforderlich - Ändern Sie diese nicht
