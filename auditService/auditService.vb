@@ -366,7 +366,7 @@ Public Class auditService
 
 			' The restart timer is created only if miServiceRestartHour is still above -1 after
 			' this call.
-			clsSharedFunctions.Dispose(miServiceRestartHour)
+			clsSharedFunctions.CheckServiceRestartHour(miServiceRestartHour)
 			If miServiceRestartHour > -1 Then
 				moLogger.Debug("ServiceRestartHour: {0}", miServiceRestartHour.ToString)
 				' Converts minutes to milliseconds, for example 20 * 60000 = 1,200,000 ms. The
@@ -449,7 +449,7 @@ Public Class auditService
 				.Dispose()
 			End With
 			moLogger.Info("ServiceRestartHandler: ServiceRestartTimer cancelled")
-			clsSharedFunctions.Dispose(0)
+			clsSharedFunctions.CheckServiceRestartHour(0)
 		End Try
 		moLogger.Trace("RestartServiceHandler.EXIT")
 	End Sub

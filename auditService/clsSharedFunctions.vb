@@ -537,14 +537,14 @@ Public NotInheritable Class clsSharedFunctions
     ''' Closes the restart of the day once its hour is reached or past (a start within the restart hour does not
     ''' restart again, a cancelled timer none today); an hour beyond 23 never comes and becomes -1 (no timer).
     ''' </summary>
-    Public Shared Sub Dispose(ByRef piHour As Integer)
-        moLogger.Trace("Dispose.ENTER")
+    Public Shared Sub CheckServiceRestartHour(ByRef piHour As Integer)
+        moLogger.Trace("CheckServiceRestartHour.ENTER")
         If piHour > 23 Then
-            moLogger.Warn("Dispose: ServiceRestartHour {0} ungültig, kein Neustart", piHour)
+            moLogger.Warn("CheckServiceRestartHour: ServiceRestartHour {0} ungültig, kein Neustart", piHour)
             piHour = -1
         End If
         If piHour > -1 AndAlso Now.Hour >= piHour Then mdRestartDoneOn = Today
-        moLogger.Trace("Dispose.EXIT")
+        moLogger.Trace("CheckServiceRestartHour.EXIT")
     End Sub
 #End Region
 

@@ -294,15 +294,15 @@ Public Class SharedFunctionsTests
     ' As OnStart calls it before the timer: a start within the restart hour does not restart again; an hour that never
     ' comes turns the timer off.
     <Fact>
-    Public Sub Dispose_StartInRestartHourAndInvalidHour()
+    Public Sub CheckServiceRestartHour_StartInRestartHourAndInvalidHour()
         ResetRestartDay()
         Dim liStartHour As Integer = Now.Hour
         Dim liHour As Integer = liStartHour
-        clsSharedFunctions.Dispose(liHour)
+        clsSharedFunctions.CheckServiceRestartHour(liHour)
         Assert.Equal(liStartHour, liHour)
         Assert.False(DoServiceRestart(liHour))
         Dim liInvalid As Integer = 24
-        clsSharedFunctions.Dispose(liInvalid)
+        clsSharedFunctions.CheckServiceRestartHour(liInvalid)
         Assert.Equal(-1, liInvalid)
     End Sub
 
