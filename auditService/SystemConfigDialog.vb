@@ -362,7 +362,7 @@ Public Class SystemConfigDialog
                 lsServerFolder = Environment.ExpandEnvironmentVariables(.DataFolder)
                 ' The throw lands in the catch below, which keeps the dialog open and skips the
                 ' save.
-                If UNCPath(lsServerFolder) Then
+                If IsMappedNetworkDrive(lsServerFolder) Then
                     Throw New Exception("'" & lsServerFolder & "' ist ein verbundenes Netzlaufwerk. Bitte geben Sie anstatt des LW-Buchstabens den UNC-Pfad an.")
                 End If
                 If Not Directory.Exists(lsServerFolder) Then

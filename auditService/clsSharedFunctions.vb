@@ -132,7 +132,7 @@ Public NotInheritable Class clsSharedFunctions
     ''' <summary>
     ''' True when the path lies on a drive letter that is a connected network drive.
     ''' </summary>
-    Public Shared Function UNCPath(psPath As String) As Boolean
+    Public Shared Function IsMappedNetworkDrive(psPath As String) As Boolean
         If String.IsNullOrEmpty(psPath) OrElse psPath.Length < 2 OrElse psPath(1) <> ":"c Then Return False
         Try
             Return New DriveInfo(psPath.Substring(0, 1)).DriveType = DriveType.Network
