@@ -94,7 +94,7 @@ Public Class SystemConfigDialog
                 Dim lsUsers() As String
                 ' With zero users the upper bound is -1, giving an empty array and an empty user
                 ' line.
-                ReDim lsUsers(CType(.BindingCustomerWinUsers.Count - 1, Integer))
+                ReDim lsUsers(.BindingCustomerWinUsers.Count - 1)
                 Dim lsLicenseInfos As String
                 Dim lsUser As String
                 Dim lvUser, lvTemplate As Object

@@ -471,7 +471,7 @@ Public Class auditService
 		' AutoLog writes the service's start and stop entries automatically. The explicit entries
 		' below go to the same Application log and source.
 		Me.AutoLog = True
-		CType(Me.EventLog, System.ComponentModel.ISupportInitialize).BeginInit()
+		Me.EventLog.BeginInit()
 		' This service name is also used in the restart command in ServiceRestartHandler.
 		Me.ServiceName = "dorvitecAuditService"
 
@@ -481,7 +481,7 @@ Public Class auditService
 			.MachineName = Environment.MachineName
 		End With
 
-		CType(Me.EventLog, System.ComponentModel.ISupportInitialize).EndInit()
+		Me.EventLog.EndInit()
 		moLogger.Trace("New.EXIT")
 	End Sub
 

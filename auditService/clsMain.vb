@@ -62,7 +62,7 @@ Friend NotInheritable Class clsMain
             If SystemConfigDialog.ShowDialogEdit(_msExecutionPath, _msConfigFilename, _msServerFolder, False) = windows.forms.DialogResult.Cancel Then End
         Catch ex As Exception
             moLogger.Error(ex, ex.Message)
-            MessageBox.Show("[1] " & ex.Message, clsSharedServiceConstants.INSTALLER_MSG_TITLE & Application.ProductVersion.ToString(), windows.forms.MessageBoxButtons.OK, windows.forms.MessageBoxIcon.Error)
+            MessageBox.Show("[1] " & ex.Message, clsSharedServiceConstants.INSTALLER_MSG_TITLE & Application.ProductVersion, windows.forms.MessageBoxButtons.OK, windows.forms.MessageBoxIcon.Error)
             InstallMe = False
         End Try
 
@@ -72,7 +72,7 @@ Friend NotInheritable Class clsMain
                 Configuration.Install.ManagedInstallerClass.InstallHelper(New String() {Reflection.Assembly.GetExecutingAssembly().Location})
             Catch ex As Exception
                 moLogger.Error(ex, ex.Message)
-                MessageBox.Show("[2] " & ex.Message, clsSharedServiceConstants.INSTALLER_MSG_TITLE & Application.ProductVersion.ToString(), windows.forms.MessageBoxButtons.OK, windows.forms.MessageBoxIcon.Error)
+                MessageBox.Show("[2] " & ex.Message, clsSharedServiceConstants.INSTALLER_MSG_TITLE & Application.ProductVersion, windows.forms.MessageBoxButtons.OK, windows.forms.MessageBoxIcon.Error)
                 ' On error number 5 the registration is undone so no partial install remains.
                 If Err.Number = 5 Then
                     UnInstallMe()
