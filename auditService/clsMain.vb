@@ -195,7 +195,7 @@ Friend NotInheritable Class clsMain
             End Try
 
             If Not bInitError Then
-                Dim loServicesToRun As Object = New ServiceBase() {New auditService()}
+                Dim loServicesToRun As ServiceBase() = New ServiceBase() {New auditService()}
                 moLogger.Info("SCM: Der Dienst wurde gestartet.")
                 ' Run blocks until the service stops, so the next line logs the stop.
                 ServiceBase.Run(loServicesToRun)
